@@ -342,7 +342,7 @@ IP_CHECK:
         End If
     End Sub
 
-    Public Sub LoadConfig()
+    Public Sub LoadConfig() Implements IBusiness.LoadConfig
         DAL.LoadConfig()
     End Sub
 
@@ -396,7 +396,7 @@ IP_CHECK:
                 If Di.MinuteFee1 + Di.MinuteFee2 + Di.KByteFee > 0 Then
                     Dim bal As Decimal = (Di.MinuteFee1 * Di.Seconds1) + (Di.MinuteFee2 * Di.Seconds2) + (Di.KByteFee * Di.Bandwidth)
 
-                    Dim LoginID As Integer = DAL.UpdateBalance(Di.CustomerID, bal)
+                    DAL.UpdateBalance(Di.CustomerID, bal)
                 End If
                 Trace.WriteLineIf(Settings.LogMode.TraceError, vbCrLf & Now & ": User """ & Di.LoginID & """ was removed from Connected table.")
             Next

@@ -105,7 +105,7 @@ Public Class MelretroPerformanceCounterInstaller
         'Create the installer for our performance counters.
         Dim PerfInstaller As New System.Diagnostics.PerformanceCounterInstaller
         'Specify our performance counter category.
-        PerfInstaller.CategoryName = "DrariTor"
+        PerfInstaller.CategoryName = "Melretro RADIUS"
 
         'create and customize performance counter - Total Requests
         Dim CounterData_vcTotalRequests As New System.Diagnostics.CounterCreationData

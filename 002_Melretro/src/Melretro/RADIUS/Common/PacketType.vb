@@ -4,15 +4,15 @@ Namespace Melretro.RADIUS.Common
 ''' Each value is the RADIUS packet code byte, so renumbering breaks packet decoding.
 ''' </summary>
 Public Enum PacketType
-    Access_Request = 1
-    Access_Accept = 2
-    Access_Reject = 3
-    Accounting_Request = 4
-    Accounting_Response = 5
-    Access_Challenge = 11
-    Disconnect_Request = 40
-    Disconnect_ACK = 41
-    Disconnect_NAK = 42
+    AccessRequest = 1
+    AccessAccept = 2
+    AccessReject = 3
+    AccountingRequest = 4
+    AccountingResponse = 5
+    AccessChallenge = 11
+    DisconnectRequest = 40
+    DisconnectACK = 41
+    DisconnectNAK = 42
 End Enum
 
 End Namespace
