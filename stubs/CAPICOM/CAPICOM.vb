@@ -22,6 +22,10 @@ Namespace CAPICOM
         CAPICOM_LOCAL_MACHINE_STORE = 1
     End Enum
 
+    Public Enum CAPICOM_ENCODING_TYPE
+        CAPICOM_ENCODE_BASE64 = 0
+    End Enum
+
     Public Enum CAPICOM_STORE_OPEN_MODE
         CAPICOM_STORE_OPEN_READ_ONLY = 0
     End Enum
@@ -36,6 +40,10 @@ Namespace CAPICOM
         Public Sub Import(ByVal EncodedCertificate As String)
             Cert = New X509Certificate2(Text.Encoding.Unicode.GetBytes(EncodedCertificate))
         End Sub
+
+        Public Function Export(ByVal EncodingType As CAPICOM_ENCODING_TYPE) As String
+            Return Convert.ToBase64String(Cert.RawData)
+        End Function
 
         Public Function GetInfo(ByVal InfoType As CAPICOM_CERT_INFO_TYPE) As String
             Return Cert.GetNameInfo(X509NameType.SimpleName, False)
@@ -106,6 +114,12 @@ Namespace CAPICOM
 
     Public Class Certificates
         Friend List As New ArrayList
+
+        Public ReadOnly Property Count() As Integer
+            Get
+                Return List.Count
+            End Get
+        End Property
 
         ''' <summary>
         ''' Index counts from 1.
