@@ -54,3 +54,35 @@ Module Common
         Return Result
     End Function
 End Module
+
+''' <summary>
+''' The test database, reached through the SQL Server stand-in as DataAccess reaches it.
+''' </summary>
+Module Database
+    ''' <summary>
+    ''' Runs a command with values @p0, @p1, ... and returns its first column.
+    ''' </summary>
+    Public Function Sql(ByVal Text As String, ByVal ParamArray Values() As Object) As Object
+        Using Connection As New SqlClient.SqlConnection(System.Configuration.ConfigurationManager.AppSettings("ConnectionString"))
+            Connection.Open()
+            Dim Command As New SqlClient.SqlCommand(Text, Connection)
+            For i As Integer = 0 To Values.Length - 1
+                Command.Parameters.AddWithValue("@p" & i, Values(i))
+            Next
+            Return Command.ExecuteScalar
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' A usage service (fees as text) and a customer of it with balance 10, then each column (of C
+    ''' the customer, S the service) and value given; returns the customer's ID.
+    ''' </summary>
+    Public Function NewCustomer(ByVal LoginID As String, ByVal Password As String, ByVal MinuteFee As String, ByVal ParamArray ColumnValues() As Object) As Integer
+        Dim ServiceID As Integer = CInt(Sql("INSERT INTO Services (MinuteFee, MinuteFee2) VALUES (@p0, @p0); SELECT LAST_INSERT_ID()", MinuteFee))
+        Dim ID As Integer = CInt(Sql("INSERT INTO Customers (LoginID, Password, ServiceID, Balance) VALUES (@p0, @p1, @p2, 10); SELECT LAST_INSERT_ID()", LoginID, Password, ServiceID))
+        For i As Integer = 0 To ColumnValues.Length - 1 Step 2
+            Sql("UPDATE Customers C JOIN Services S ON S.ID = C.ServiceID SET " & CStr(ColumnValues(i)) & " = @p1 WHERE C.ID = @p0", ID, ColumnValues(i + 1))
+        Next
+        Return ID
+    End Function
+End Module

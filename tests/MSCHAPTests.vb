@@ -23,7 +23,7 @@ Public Class MSCHAPTests
     Private ReadOnly PeerChallenge() As Byte = Bytes("21402324255E262A28295F2B3A337C7E")
     Private ReadOnly NTResponse2() As Byte = Bytes("82309ECD8D708B5EA08FAA3981CD83544233114A3D85D6DF")
 
-    Private Function MSCHAP2Request() As RadiusPacket
+    Friend Function MSCHAP2Request() As RadiusPacket
         Dim Response() As Byte = New Byte() {5, 0}.Concat(PeerChallenge).Concat(New Byte(7) {}).Concat(NTResponse2).ToArray
         Return Request(PacketType.AccessRequest, Auth, "User-Name", "User", "MS-CHAP-Challenge", AuthenticatorChallenge, "MS-CHAP2-Response", Response)
     End Function

@@ -2,7 +2,7 @@ Imports Melretro.RADIUS.Common
 Imports Xunit
 
 Public Class SecurityTests
-    Private ReadOnly Auth() As Byte = Enumerable.Range(100, 16).Select(Function(i) CByte(i)).ToArray
+    Private Shared ReadOnly Auth() As Byte = Enumerable.Range(100, 16).Select(Function(i) CByte(i)).ToArray
 
     Public Sub New()
         Settings.AllowPAP = True
@@ -12,7 +12,7 @@ Public Class SecurityTests
     ''' <summary>
     ''' RFC 2865 5.2 for a password of one block: the padded password XOR MD5(secret + authenticator).
     ''' </summary>
-    Private Function Pap(ByVal Password As String) As RadiusPacket
+    Friend Shared Function Pap(ByVal Password As String) As RadiusPacket
         Dim Block(15) As Byte
         Text.Encoding.ASCII.GetBytes(Password).CopyTo(Block, 0)
         Dim Mask() As Byte = MD5(Secret, Auth)

@@ -654,7 +654,7 @@ Public Class DataAccess
                 Info.MinuteFee2 = Conv.ConvDec(reader("MinuteFee2"))
                 Info.KByteFee = Conv.ConvDec(reader("KbyteFee"))
                 Info.ExpirationDate = Conv.ConvDate(reader("ExpirationDate"))
-                Info.BillingModel = Conv.ConvInt(reader("ExpirationDate"))
+                Info.BillingModel = Conv.ConvInt(reader("BillingModel"))
                 GetConnectedUsersToCheck.Add(Info)
 
             Loop

@@ -1,0 +1,33 @@
+Imports BusLayer
+Imports Melretro.RADIUS.Common
+Imports Xunit
+
+''' <summary>
+''' Business.Authenticate as the server calls it, against the test database.
+''' </summary>
+Public Class BusinessTests
+
+    <Fact>
+    Public Sub AuthenticateChecksEachPasswordMethodAgainstTheStoredPassword()
+        Dim Bus As New Business
+        Bus.LoadConfig()
+        NewCustomer("User", "clientPass", "0", "C.IP", "10.5.5.5")
+
+        Dim Accepted As RadiusPacket = SecurityTests.Pap("clientPass")
+        Accepted.SetAttrib("User-Name", "User", True)
+        Assert.Equal(1, Bus.Authenticate(Accepted))
+        Assert.Equal("10.5.5.5", Accepted.GetAttribValue("Framed-IP-Address", 0))
+        Dim Rejected As RadiusPacket = SecurityTests.Pap("wrongPass")
+        Rejected.SetAttrib("User-Name", "User", True)
+        Assert.Equal(0, Bus.Authenticate(Rejected))
+
+        Dim MSCHAPv2 As RadiusPacket = New MSCHAPTests().MSCHAP2Request()
+        Assert.Equal(1, Bus.Authenticate(MSCHAPv2))
+        Assert.NotNull(MSCHAPv2.GetAttribValue("MS-CHAP2-Success", 0))
+
+        ' EAP-MD5 is the customer's method: its identity round is a challenge.
+        Dim Eap As RadiusPacket = Request(PacketType.AccessRequest, New Byte(15) {}, "User-Name", "User", "EAP-Message", New Byte() {2, 1, 0, 9, 1, 85, 115, 101, 114})
+        Assert.Equal(2, Bus.Authenticate(Eap))
+    End Sub
+
+End Class
