@@ -9,7 +9,7 @@ Imports Xunit
 ''' What the tests share: the secret, packets read as the server reads them, and a loopback NAS.
 ''' </summary>
 Module Common
-    Public ReadOnly Secret() As Byte = Text.Encoding.ASCII.GetBytes("testing123")
+    Public Secret() As Byte = Text.Encoding.ASCII.GetBytes("testing123")
 
     Public Function MD5(ByVal ParamArray Parts As Byte()()) As Byte()
         Return System.Security.Cryptography.MD5.Create().ComputeHash(Parts.SelectMany(Function(p) p).ToArray)

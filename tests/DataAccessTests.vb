@@ -53,12 +53,12 @@ Public Class DataAccessTests
     <Fact>
     Public Sub SetStopRatesTheSessionAndUpdateBalanceCharges()
         Dim ID As Integer = NewCustomer("dal-carol", "pw", "0.6", "S.StartTime", "11:30:00", "S.EndTime", "23:00:00", "S.KByteFee", "0.01")
-        Dim Start As New AccountingData("dal-carol", "10.0.0.1", "7", "10.9.9.9", "sess-1", New Date(2026, 1, 1, 11, 0, 0))
+        Dim Start As New AccountingData("dal-carol", "127.0.0.1", "7", "10.9.9.9", "sess-1", New Date(2026, 1, 1, 11, 0, 0))
         Assert.Equal(1, DAL.SetConnectedInfo(Start))
         Assert.Equal(1L, CLng(Sql("SELECT COUNT(*) FROM Connected WHERE LoginID = @p0", "dal-carol")))
 
         ' An hour from 11:00 to 12:00: half before the service's period, half in it.
-        Dim StopInfo As New AccountingData("dal-carol", "10.0.0.1", "7", "10.9.9.9", "sess-1", New Date(2026, 1, 1, 12, 0, 0))
+        Dim StopInfo As New AccountingData("dal-carol", "127.0.0.1", "7", "10.9.9.9", "sess-1", New Date(2026, 1, 1, 12, 0, 0))
         StopInfo.TotalTime = 3600
         StopInfo.InOctets = 1024 * 10
         StopInfo.OutOctets = 1024 * 20
@@ -108,8 +108,8 @@ Public Class DataAccessTests
     Public Sub StaleConnectionsAreFoundAndOpenOnesChecked()
         NewCustomer("dal-stale", "pw", "1")
         NewCustomer("dal-open", "pw", "1", "C.EndDate", "2099-01-01")
-        Sql("INSERT INTO Connected (LoginID, NasIP, AcctSessionID, StartTime, LastUpdated, SessionTime) VALUES (@p0, '10.0.0.2', 's-old', NOW() - INTERVAL 1 DAY, NOW() - INTERVAL 1 DAY, @p1)", "dal-stale", 600)
-        DAL.SetConnectedInfo(New AccountingData("dal-open", "10.0.0.2", "1", "", "s-new", Now))
+        Sql("INSERT INTO Connected (LoginID, NasIP, AcctSessionID, StartTime, LastUpdated, SessionTime) VALUES (@p0, '127.0.0.1', 's-old', NOW() - INTERVAL 1 DAY, NOW() - INTERVAL 1 DAY, @p1)", "dal-stale", 600)
+        DAL.SetConnectedInfo(New AccountingData("dal-open", "127.0.0.1", "1", "", "s-new", Now))
 
         Dim Stale = DAL.CheckForDisconnectedUsers.Cast(Of AccountingData).Where(Function(a) a.LoginID.StartsWith("dal-")).ToList
         Assert.Equal({"dal-stale"}, Stale.Select(Function(a) a.LoginID))

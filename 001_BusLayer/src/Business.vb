@@ -366,7 +366,7 @@ IP_CHECK:
                 tMsg.To = ToEmail
                 System.Web.Mail.SmtpMail.Send(tMsg)
                 Trace.WriteLineIf(Settings.LogMode.TraceVerbose, "Email Sent to :" & ToEmail)
-                EmaiListToInsert.Add("'" & ToEmail & "'")
+                EmaiListToInsert.Add(ToEmail)
             Next
         End If
         If Settings.Notif_Days_Befor >= 0 Then
@@ -376,7 +376,7 @@ IP_CHECK:
                 tMsg.To = ToEmail
                 System.Web.Mail.SmtpMail.Send(tMsg)
                 Trace.WriteLineIf(Settings.LogMode.TraceVerbose, "Email Sent to :" & ToEmail)
-                EmaiListToInsert.Add("'" & ToEmail & "'")
+                EmaiListToInsert.Add(ToEmail)
             Next
         End If
         DAL.MarkEmailsSent(EmaiListToInsert) 'Make all records Notified = True in "Notify_Log"

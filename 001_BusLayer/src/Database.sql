@@ -1,7 +1,7 @@
 -- The database that DataAccess uses, in MariaDB's dialect. Load it into an empty database.
 
 CREATE TABLE Settings (
-  ServerIP VARCHAR(50) NOT NULL DEFAULT '',
+  ServerIP VARCHAR(50) NOT NULL DEFAULT '127.0.0.1',  -- '' the first address of the host's name
   Auth_Port INT NOT NULL DEFAULT 1812,
   Acc_Port INT NOT NULL DEFAULT 1813,
   Enable_Disconnect_Message BOOLEAN NOT NULL DEFAULT 0,

@@ -100,7 +100,6 @@ Class Listeners
             Catch ex As Exception
             End Try
 
-            listener.Shutdown(SocketShutdown.Both)
             listener.Close()
         End Sub
 
@@ -125,6 +124,9 @@ Class Listeners
                 read = listener.EndReceiveFrom(ar, senderRemote)
             Catch ex As ThreadInterruptedException
                 Exit Sub
+            Catch ex As ObjectDisposedException
+                ' StopListening closed the socket under this receive.
+                Exit Sub
             Catch ex As SocketException
                 Try
                     Settings.RadiusLog.WriteEntry(GetAllErrorMessages(ex), EventLogEntryType.Error)
@@ -140,7 +142,7 @@ Class Listeners
 
             ' Each receive uses a new StateObject, so this thread's buffer is never reused by the
             ' next receive.
-            Dim th As New Thread(AddressOf procObject.ProcessPacket)
+            Dim th As New Thread(New ThreadStart(AddressOf procObject.ProcessPacket))
             th.Start()
         End Sub
         ''' <summary>
@@ -214,7 +216,6 @@ Class Listeners
             Catch ex As Exception
             End Try
 
-            listener.Shutdown(SocketShutdown.Both)
             listener.Close()
         End Sub
 
@@ -234,6 +235,9 @@ Class Listeners
                 read = listener.EndReceiveFrom(ar, senderRemote)
             Catch ex As ThreadInterruptedException
                 Exit Sub
+            Catch ex As ObjectDisposedException
+                ' StopListening closed the socket under this receive.
+                Exit Sub
             Catch ex As SocketException
                 Try
                     Settings.RadiusLog.WriteEntry(GetAllErrorMessages(ex), EventLogEntryType.Error)
@@ -245,7 +249,7 @@ Class Listeners
             'Process the Packet
             Dim procObject As New RadiusRequest(state, read, senderRemote)
 
-            Dim th As New Thread(AddressOf procObject.ProcessPacket)
+            Dim th As New Thread(New ThreadStart(AddressOf procObject.ProcessPacket))
             th.Start()
         End Sub
         Sub StopListening()
