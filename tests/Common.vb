@@ -74,6 +74,13 @@ Module Database
     End Function
 
     ''' <summary>
+    ''' The NAS of the tests: 127.0.0.1 with secret testing123, taking Disconnect-Requests on 18170.
+    ''' </summary>
+    Public Sub RegisterNas()
+        Sql("DELETE FROM Clients; INSERT INTO Clients (IP, Secret, IncomingPort) VALUES (@p0, @p1, 18170)", "127.0.0.1", "testing123")
+    End Sub
+
+    ''' <summary>
     ''' A usage service (fees as text) and a customer of it with balance 10, then each column (of C
     ''' the customer, S the service) and value given; returns the customer's ID.
     ''' </summary>

@@ -37,8 +37,7 @@ Public Class ServiceDomain
 End Class
 
 ''' <summary>
-''' The service started once against the test database, listening on 127.0.0.1:18121 and 18131;
-''' the NAS at 127.0.0.1 takes Disconnect-Requests on 18170.
+''' The service started once against the test database, listening on 127.0.0.1:18121 and 18131.
 ''' </summary>
 Public Class ServiceFixture
     Implements IDisposable
@@ -46,7 +45,7 @@ Public Class ServiceFixture
 
     Public Sub New()
         Sql("UPDATE Settings SET Auth_Port = 18121, Acc_Port = 18131, Enable_Disconnect_Message = 1, Enable_Proxy = 1, SMTP_Server = @p0", "127.0.0.1")
-        Sql("DELETE FROM Clients; INSERT INTO Clients (IP, Secret, IncomingPort) VALUES (@p0, @p1, 18170)", "127.0.0.1", "testing123")
+        RegisterNas()
         Service = ServiceDomain.Create()
         Service.SetExpiry(Date.MaxValue)
         Service.Run("OnStart", New Object() {New String() {}})
@@ -71,7 +70,7 @@ Public Class ServiceTests
     ''' Sends a request from a NAS socket as the NAS builds it (a PAP password given in clear) and
     ''' returns the answer, or Nothing when none comes.
     ''' </summary>
-    Private Function Ask(ByVal Port As Integer, ByVal Code As PacketType, ByVal ParamArray NameValues() As Object) As Byte()
+    Friend Shared Function Ask(ByVal Port As Integer, ByVal Code As PacketType, ByVal ParamArray NameValues() As Object) As Byte()
         Using Nas As UdpClient = NasSocket()
             Dim Auth() As Byte = SendRequest(Nas, Port, Code, NameValues)
             Return Answer(Nas, Auth)
@@ -121,15 +120,15 @@ Public Class ServiceTests
 
     <Fact>
     Public Sub AcceptsTheRightPasswordWithTheReplyAttributes()
-        Dim ID As Integer = NewCustomer("svc-ann", "secret", "0.6", "C.IP", "10.7.7.7")
+        ' 10 a second: the balance of 10 lasts a second, well inside the service's period.
+        Dim ID As Integer = NewCustomer("svc-ann", "secret", "600", "C.IP", "10.7.7.7")
         Sql("INSERT INTO CustomAttribs (CustomerID, AttribName, AttribValue) VALUES (@p0, 'Filter-Id', 'gold')", ID)
         Sql("UPDATE Settings SET Enable_VoIP = 1")
         Service.Run("OnCustomCommand", 130)
         Try
             Dim Reply() As Byte = Ask(18121, PacketType.AccessRequest, "User-Name", "svc-ann", "User-Password", "secret")
             Assert.Equal(2, Reply(0))
-            Dim Timeout As UInteger = ByteUtils.Byte2uInt(Attributes(Reply).Single(Function(a) a.Key = 27).Value)
-            Assert.InRange(Timeout, 1UI, 1000UI) ' balance 10 at 0.6 a minute
+            Assert.Equal(New Byte() {0, 0, 0, 1}, Attributes(Reply).Single(Function(a) a.Key = 27).Value)
             Assert.Equal(New Byte() {10, 7, 7, 7}, Attributes(Reply).Single(Function(a) a.Key = 8).Value)
             Assert.Equal({"gold"}, Values(Reply, 11))
             Assert.Contains(Values(Reply, 26), Function(v) v.EndsWith("h323-credit-amount=10.00"))

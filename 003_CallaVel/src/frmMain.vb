@@ -158,21 +158,21 @@ Partial Public Class frmMain
         End If
     End Sub
 
-    Private Sub butReloadClients_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub butReloadClients_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butReloadClients.Click
         ' Custom control codes must be 128 to 255, and each value here must match what the
         ' service handles.
         myService.ExecuteCommand(131)
     End Sub
 
-    Private Sub butReloadProxy_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub butReloadProxy_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butReloadProxy.Click
         myService.ExecuteCommand(132)
     End Sub
 
-    Private Sub butReloadDictionary_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub butReloadDictionary_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butReloadDictionary.Click
         myService.ExecuteCommand(133)
     End Sub
 
-    Private Sub butReloadConfig_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub butReloadConfig_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butReloadConfig.Click
         myService.ExecuteCommand(130)
     End Sub
 
@@ -181,7 +181,7 @@ Partial Public Class frmMain
     End Sub
 
 
-    Private Sub butClearLogFile_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub butClearLogFile_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butClearLogFile.Click
 
         Dim Result As MsgBoxResult
 
@@ -193,11 +193,11 @@ Partial Public Class frmMain
 
     End Sub
 
-    Private Sub ButNotifications_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ButNotifications_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButNotifications.Click
         myService.ExecuteCommand(135)
     End Sub
 
-    Private Sub btnMaintenance_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub btnMaintenance_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnMaintenance.Click
         myService.ExecuteCommand(136)
     End Sub
 

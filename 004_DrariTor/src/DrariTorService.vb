@@ -56,7 +56,8 @@ Public Class DrariTorService
         Acc.StopListening()
         Maintenance.Dispose()
         If Notifications IsNot Nothing Then Notifications.Dispose()
-        Trace.Flush()
+        ' Flushed and closed: the log file is free for the next start.
+        Trace.Close()
     End Sub
 
     ''' <summary>
