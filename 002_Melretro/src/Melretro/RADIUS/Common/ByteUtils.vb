@@ -34,11 +34,7 @@ Public Class ByteUtils
     End Function
 
     Public Shared Function Byte2int(ByVal Value() As Byte) As Integer
-        Dim Result As Integer
-        For Each b As Byte In Value
-            Result = (Result << 8) Or b
-        Next
-        Return Result
+        Return BitConverter.ToInt32(BitConverter.GetBytes(Byte2uInt(Value)), 0)
     End Function
 
     Public Shared Function Byte2uInt(ByVal Value() As Byte) As UInteger
