@@ -248,12 +248,13 @@ Public Class ServiceTests
         Service.Run("OnCustomCommand", 145)
         Assert.Contains("Test command received", IO.File.ReadAllText(Log))
 
-        ' 136: a connection silent for a day is closed and its usage recorded.
+        ' 136: a connection silent for a day is closed, its usage recorded and its minute charged.
         NewCustomer("svc-stale", "secret", "0.6")
         Sql("INSERT INTO Connected (LoginID, NasIP, AcctSessionID, StartTime, LastUpdated, SessionTime) VALUES (@p0, '127.0.0.1', 'stale-1', NOW() - INTERVAL 1 DAY, NOW() - INTERVAL 1 DAY, 60)", "svc-stale")
         Service.Run("OnCustomCommand", 136)
         Assert.Equal(0L, CLng(Sql("SELECT COUNT(*) FROM Connected WHERE LoginID = @p0", "svc-stale")))
         Assert.Equal(1L, CLng(Sql("SELECT COUNT(*) FROM Usages WHERE LoginID = @p0", "svc-stale")))
+        Assert.Equal(9.4D, CDec(Sql("SELECT Balance FROM Customers WHERE LoginID = @p0", "svc-stale")))
     End Sub
 
     <Fact>

@@ -394,7 +394,8 @@ IP_CHECK:
                 DAL.SetStop(Di)
 
                 If Di.MinuteFee1 + Di.MinuteFee2 + Di.KByteFee > 0 Then
-                    Dim bal As Decimal = (Di.MinuteFee1 * Di.Seconds1) + (Di.MinuteFee2 * Di.Seconds2) + (Di.KByteFee * Di.Bandwidth)
+                    Dim Timing As Decimal = If(Settings.BySeconds, 60, 1)
+                    Dim bal As Decimal = ((Di.MinuteFee1 / Timing) * Di.Seconds1) + ((Di.MinuteFee2 / Timing) * Di.Seconds2) + (Di.KByteFee * Di.Bandwidth)
 
                     DAL.UpdateBalance(Di.CustomerID, bal)
                 End If
