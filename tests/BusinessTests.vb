@@ -30,4 +30,17 @@ Public Class BusinessTests
         Assert.Equal(2, Bus.Authenticate(Eap))
     End Sub
 
+    <Fact>
+    Public Sub ALoggedKindOfRequestLeavesItsPacketLogRow()
+        Dim Bus As New Business
+        Bus.LoadConfig()
+        Settings.PacketLog = 1
+        Try
+            Bus.Authenticate(Request(PacketType.AccessRequest, New Byte(15) {}, "User-Name", "logged", "NAS-IP-Address", "10.9.9.9"))
+        Finally
+            Settings.PacketLog = 0
+        End Try
+        Assert.Equal("10.9.9.9", Sql("SELECT [NAS-IP-Address] FROM PacketLog WHERE [User-Name] = @p0 AND PacketType = 'AccessRequest' AND [Date] > NOW() - INTERVAL 1 MINUTE", "logged"))
+    End Sub
+
 End Class
