@@ -91,6 +91,10 @@ Public Class ServiceTests
         P.Secret = Secret
         For i As Integer = 0 To NameValues.Length - 1 Step 2
             Dim Value As Object = NameValues(i + 1)
+            If TypeOf NameValues(i) Is Integer() Then ' a vendor's attribute: {vendor, type}
+                P.SetAttrib(NameValues(i)(0), NameValues(i)(1), Value, False)
+                Continue For
+            End If
             If CStr(NameValues(i)) = "User-Password" Then Value = Security.EncryptPass(Text.Encoding.ASCII.GetBytes(CStr(Value)), Secret, Auth)
             P.SetAttrib(CStr(NameValues(i)), Value, False)
         Next
@@ -134,6 +138,10 @@ Public Class ServiceTests
             Assert.Contains(Values(Reply, 26), Function(v) v.EndsWith("h323-credit-amount=10.00"))
             Assert.Empty(Values(Reply, 2))
 
+            ' A gateway of vendor 6618 gets its h323 replies under 6618.
+            Reply = Ask(18121, PacketType.AccessRequest, "User-Name", "svc-ann", "User-Password", "secret", New Integer() {6618, 24}, "h323-conf-id=1")
+            Assert.Contains(Attributes(Reply), Function(a) a.Key = 26 AndAlso a.Value.Take(5).SequenceEqual(New Byte() {0, 0, &H19, &HDA, 103}))
+
             Reply = Ask(18121, PacketType.AccessRequest, "User-Name", "svc-ann", "User-Password", "wrong")
             Assert.Equal(3, Reply(0))
         Finally
@@ -175,6 +183,8 @@ Public Class ServiceTests
                                       "Acct-Session-Id", "acct-1", "Acct-Session-Time", 600)
             Assert.Equal(5, Reply(0))
         Next
+        ' Accounting-On carries no User-Name, and its response no attribute.
+        Assert.Empty(Attributes(Ask(18131, PacketType.AccountingRequest, "Acct-Status-Type", 7, "NAS-IP-Address", "127.0.0.1")))
         ' Ten minutes at 0.6.
         Assert.Equal(4D, CDec(Sql("SELECT Balance FROM Customers WHERE ID = @p0", ID)))
     End Sub
@@ -202,6 +212,7 @@ Public Class ServiceTests
                 Assert.Equal(2, Relayed(0))
                 Assert.Equal({"from far"}, Values(Relayed, 18))
                 Assert.Empty(Values(Relayed, 33))
+                Assert.DoesNotContain(Attributes(Relayed), Function(a) a.Value.Length = 0)
             End Using
         Finally
             IO.File.WriteAllText(IO.Path.Combine(Folder, "proxy"), "")

@@ -1,3 +1,5 @@
+' Stand-in for the Windows Service Control Manager's database of installed services, shared by the
+' host of stubs/ServiceControl/Host and the ServiceController of stubs/ServiceControl/Client.
 Namespace ServiceControl
 
 ''' <summary>

@@ -29,7 +29,7 @@ Public Class Attribute
     End Function
 
     ''' <summary>
-    ''' Encodes one value to this attribute's type.
+    ''' Encodes one value to this attribute's type; a value of no bytes gives no attribute.
     ''' </summary>
     Public Function Encode(ByVal Value As Object) As Byte()
         Dim Data() As Byte
@@ -46,6 +46,7 @@ Public Class Attribute
                     Data = Text.Encoding.UTF8.GetBytes(CStr(Value))
             End Select
         End If
+        If Data.Length = 0 Then Return Data ' an empty value is not sent (RFC 2865 5)
         If VendorID = 0 Then Return ByteUtils.MergeArrays(New Byte() {CByte(Code), CByte(Data.Length + 2)}, Data)
         Return ByteUtils.MergeArrays(New Byte() {26, CByte(Data.Length + 8)}, ByteUtils.Int2Byte(VendorID), New Byte() {CByte(VendorType), CByte(Data.Length + 2)}, Data)
     End Function
