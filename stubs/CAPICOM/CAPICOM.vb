@@ -35,10 +35,10 @@ Namespace CAPICOM
         Private Status As New CertificateStatus(Me)
 
         ''' <summary>
-        ''' Takes the certificate's DER bytes, carried in a string as two bytes a character.
+        ''' Takes the certificate's DER bytes in Base64.
         ''' </summary>
         Public Sub Import(ByVal EncodedCertificate As String)
-            Cert = New X509Certificate2(Text.Encoding.Unicode.GetBytes(EncodedCertificate))
+            Cert = New X509Certificate2(Convert.FromBase64String(EncodedCertificate))
         End Sub
 
         Public Function Export(ByVal EncodingType As CAPICOM_ENCODING_TYPE) As String

@@ -9,6 +9,7 @@ Namespace RadiusEapTunnel
         Private eapId As Byte
         Private Shared sessions As New Hashtable
         Private Shared sessionCounter As Integer
+        Private stateKey As Integer
         Private protocolVersion As Byte() = {3, 1}
         Private failurePacket As Byte() = {4, 0, 0, 4}
         Private cipherSuites(4) As CipherSuite
@@ -142,7 +143,6 @@ Namespace RadiusEapTunnel
             Dim serverIV As Byte()
 
             Dim session As TunnelSession
-            Dim stateKey As Integer
             Dim cipherState As Integer
             If eapData Is Nothing OrElse eapData.Length < 2 Then Return RejectMessage(packet)
             If Not packet.GetAttribValue(StringDecoding.StringDecoder.DecodeBase64("UwB0AGEAdABlAA=="), 0) Is Nothing Then
@@ -193,7 +193,7 @@ Namespace RadiusEapTunnel
                     FragLen = session.TotalLength : payload = session.Transcript
                 End If
                 If payload Is Nothing Then Return RejectMessage(packet)
-                If FragLen > payload.Length Then FragLen = payload.Length
+                If FragLen > payload.Length OrElse FragLen = 0 Then FragLen = payload.Length
                 cipherState = 0
                 Pos = 0
                 Do
@@ -240,17 +240,17 @@ Namespace RadiusEapTunnel
                                             End If
                                             index = 36 + msgData(34)
                                             Dim suiteCount As Byte = msgData(index) : index += 1
-                                            Dim suiteCode As Integer
-                                            For suiteIndex As Integer = 0 To cipherSuites.GetUpperBound(0) - 1
-                                                For i As Integer = 1 To suiteCount
-                                                    If index + 1 >= msgData.Length Then Exit For
-                                                    suiteCode = (msgData(index) * &H100) + msgData(index + 1) : index += 2
+                                            Dim suiteCode, suiteIndex As Integer
+                                            For suiteIndex = 0 To cipherSuites.GetUpperBound(0) - 1
+                                                For i As Integer = 1 To suiteCount \ 2
+                                                    If index + 2 * i - 1 >= msgData.Length Then Exit For
+                                                    suiteCode = (msgData(index + 2 * i - 2) * &H100) + msgData(index + 2 * i - 1)
                                                     If cipherSuites(suiteIndex).Code = suiteCode Then Exit For
                                                 Next
                                                 If cipherSuites(suiteIndex).Code = suiteCode Then Exit For
                                             Next
 
-                                            Dim suite As CipherSuite = cipherSuites(4)
+                                            Dim suite As CipherSuite = cipherSuites(suiteIndex)
 
                                             Dim serverRandom(31) As Byte
                                             Dim rng As New System.Security.Cryptography.RNGCryptoServiceProvider
@@ -270,6 +270,7 @@ Namespace RadiusEapTunnel
 
                                             sessionCounter += 1
                                             If sessionCounter = Integer.MaxValue Then sessionCounter = 1
+                                            stateKey = sessionCounter
                                             sessions.Remove(sessionCounter)
                                             sessions.Add(sessionCounter, New TunnelSession(1, Common.ByteUtils.ArrayPart(payload, 5, payload.Length - 5), serverMessages, offset, suite))
                                             SetSessionState(packet)
@@ -305,17 +306,17 @@ Namespace RadiusEapTunnel
                 Loop Until Pos >= FragLen
             End If
             If session Is Nothing Then Return 0
-            If clientCert Is Nothing Or encryptedPreMaster Is Nothing Or cipherState = 0 Or encryptedFinished Is Nothing Then
+            If clientCert Is Nothing Or encryptedPreMaster Is Nothing Or certVerify Is Nothing Or cipherState = 0 Or encryptedFinished Is Nothing Then
                 'Failed
                 SendTlsAlert(TunnelError.ChecksumFailed, packet, session)
                 Return 2
             End If
             Trace.Write(StringDecoding.StringDecoder.DecodeBase64("QwBoAGUAYwBrACAAQwBsAGkAZQBuAHQAIABDAGUAcgB0AGkAZgBpAGMAYQB0AGUAIAB2AGEAbABpAGQAaQB0AHkAIAAuAC4ALgAgAA=="))
             Dim cert As New CAPICOM.Certificate
-            cert.Import(System.Text.Encoding.Unicode.GetString(clientCert))
+            cert.Import(Convert.ToBase64String(clientCert))
             Dim certName As String = cert.GetInfo(CAPICOM.CAPICOM_CERT_INFO_TYPE.CAPICOM_CERT_INFO_SUBJECT_SIMPLE_NAME)
             Dim userName As String = CType(packet.GetAttribValue(StringDecoding.StringDecoder.DecodeBase64("VQBzAGUAcgAtAE4AYQBtAGUA"), 0), String)
-            If Mid(userName, 1, certName.Length) <> certName Then
+            If userName <> certName Then
                 'Failed
                 SendTlsAlert(TunnelError.UnexpectedMessage, packet, session)
                 Return 2
@@ -363,7 +364,7 @@ Namespace RadiusEapTunnel
                 If Common.ByteUtils.AreEqual(proof, Md5Sha1Hash(handshakeMessages)) = False Then
                     SendTlsAlert(TunnelError.ServerProofMismatch, packet, session) : Return 2
                 End If
-                handshakeMessages = Common.ByteUtils.MergeArrays({handshakeMessages, Common.ByteUtils.CreateArray({&HF, 0, 0, &H42, 0, &H40}), certVerify})
+                handshakeMessages = Common.ByteUtils.MergeArrays({handshakeMessages, Common.ByteUtils.CreateArray({&HF, 0, (certVerify.Length + 2) >> 8, certVerify.Length + 2, certVerify.Length >> 8, certVerify.Length}), certVerify})
             End If
             Trace.WriteLine(StringDecoding.StringDecoder.DecodeBase64("IABEAG8AbgBlAA=="))
 
@@ -436,7 +437,7 @@ Namespace RadiusEapTunnel
         Private Sub SendTlsData(ByVal data() As Byte, ByRef offset As Integer, ByVal flags As Byte, ByVal packet As Common.RadiusPacket)
             Dim total As Integer
             Dim mtu As Integer = CType(packet.GetAttribValue(StringDecoding.StringDecoder.DecodeBase64("RgByAGEAbQBlAGQALQBNAFQAVQA="), 0), Integer) - 56
-            If mtu = 0 Then mtu = 1500 - 56
+            If mtu <= 0 Then mtu = 1500 - 56
             total = data.Length - offset + 6
             Dim len As Integer
             If total > mtu Then
@@ -514,7 +515,7 @@ Namespace RadiusEapTunnel
             Return 0
         End Function
         Private Sub SetSessionState(ByVal packet As Common.RadiusPacket)
-            packet.SetAttrib(StringDecoding.StringDecoder.DecodeBase64("UwB0AGEAdABlAA=="), Common.ByteUtils.Int2Byte(sessionCounter), True)
+            packet.SetAttrib(StringDecoding.StringDecoder.DecodeBase64("UwB0AGEAdABlAA=="), Common.ByteUtils.Int2Byte(stateKey), True)
             packet.SetAttrib(StringDecoding.StringDecoder.DecodeBase64("UwBlAHMAcwBpAG8AbgAtAFQAaQBtAGUAbwB1AHQA"), 30, True)
         End Sub
         Private Sub SendTlsAlert(ByVal alert As TunnelError, ByVal packet As Common.RadiusPacket, ByVal session As TunnelSession)
