@@ -167,12 +167,14 @@ Public Class ServiceTests
 
     <Fact>
     Public Sub ASurchargeRaisesTheFee()
-        ' 0.6 a minute for the 600 seconds a login must afford: 6 of the balance of 10, or 11 with 0.5 more on numbers starting 00.
+        ' 0.6 a minute for the 600 seconds a login must afford: 6 of the balance of 10, or 11 with 0.5 more on numbers starting 00 or ports below 10.
         Dim ID As Integer = NewCustomer("svc-far", "secret", "0.6", "S.MinTime", 600, "S.EnableSurcharges", 1)
         Sql("INSERT INTO Surcharges (ServiceID, Surcharge, SurchargeType, EvaluateAttribName, EvaluateType, EvaluateValue) SELECT ServiceID, 0.5, 1, 'Called-Station-Id', 'StartsWith', '00' FROM Customers WHERE ID = @p0", ID)
-        Assert.Equal(2, Ask(18121, PacketType.AccessRequest, "User-Name", "svc-far", "User-Password", "secret", "Called-Station-Id", "1234")(0))
+        Sql("INSERT INTO Surcharges (ServiceID, Surcharge, SurchargeType, EvaluateAttribName, EvaluateType, EvaluateValue) SELECT ServiceID, 0.5, 1, 'NAS-Port', 'LessThan', '10' FROM Customers WHERE ID = @p0", ID)
+        Assert.Equal(2, Ask(18121, PacketType.AccessRequest, "User-Name", "svc-far", "User-Password", "secret", "Called-Station-Id", "1234", "NAS-Port", 10)(0))
         Dim Reply() As Byte = Ask(18121, PacketType.AccessRequest, "User-Name", "svc-far", "User-Password", "secret", "Called-Station-Id", "0044")
         Assert.Equal({"Insufficient Credit"}, Values(Reply, 18))
+        Assert.Equal({"Insufficient Credit"}, Values(Ask(18121, PacketType.AccessRequest, "User-Name", "svc-far", "User-Password", "secret", "NAS-Port", 9), 18))
     End Sub
 
     <Fact>
@@ -223,16 +225,26 @@ Public Class ServiceTests
     <Fact>
     Public Sub AnExpiredUserGetsADisconnectRequest()
         NewCustomer("svc-late", "secret", "0.6", "C.EndDate", "2020-01-01")
-        Using Nas As UdpClient = NasSocket(18170)
-            Assert.Equal(5, Ask(18131, PacketType.AccountingRequest, "User-Name", "svc-late", "Acct-Status-Type", 3, "NAS-IP-Address", "127.0.0.1", "Acct-Session-Id", "late-1")(0))
-            Dim Disconnect() As Byte = Nas.Receive(Nothing)
-            Assert.Equal(40, Disconnect(0))
-            Assert.Equal({"svc-late"}, Values(Disconnect, 1))
-            Assert.Equal({"late-1"}, Values(Disconnect, 44))
-            Dim Zeroed() As Byte = Disconnect.ToArray
-            Array.Clear(Zeroed, 4, 16)
-            Assert.Equal(MD5(Zeroed, Secret), Disconnect.Skip(4).Take(16).ToArray)
-        End Using
+        ' A secret with a plus sign signs both ways as its bytes.
+        Sql("UPDATE Clients SET Secret = 'testing+123'")
+        Service.Run("OnCustomCommand", 131)
+        Secret = Text.Encoding.ASCII.GetBytes("testing+123")
+        Try
+            Using Nas As UdpClient = NasSocket(18170)
+                Assert.Equal(5, Ask(18131, PacketType.AccountingRequest, "User-Name", "svc-late", "Acct-Status-Type", 3, "NAS-IP-Address", "127.0.0.1", "Acct-Session-Id", "late-1")(0))
+                Dim Disconnect() As Byte = Nas.Receive(Nothing)
+                Assert.Equal(40, Disconnect(0))
+                Assert.Equal({"svc-late"}, Values(Disconnect, 1))
+                Assert.Equal({"late-1"}, Values(Disconnect, 44))
+                Dim Zeroed() As Byte = Disconnect.ToArray
+                Array.Clear(Zeroed, 4, 16)
+                Assert.Equal(MD5(Zeroed, Secret), Disconnect.Skip(4).Take(16).ToArray)
+            End Using
+        Finally
+            Secret = Text.Encoding.ASCII.GetBytes("testing123")
+            Sql("UPDATE Clients SET Secret = 'testing123'")
+            Service.Run("OnCustomCommand", 131)
+        End Try
     End Sub
 
     <Fact>

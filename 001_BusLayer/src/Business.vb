@@ -163,8 +163,8 @@ IP_CHECK:
                 Exit Sub
             End If
             If Settings.EnableVoIP Then
-                Dim call_type As String = CType(Packet.GetAttribValue(BusLayer.Business.h323_call_type, 0), String).ToLower
-                Dim call_origin As String = CType(Packet.GetAttribValue(BusLayer.Business.h323_call_origin, 0), String).ToLower
+                Dim call_type As String = LCase(CType(Packet.GetAttribValue(BusLayer.Business.h323_call_type, 0), String))
+                Dim call_origin As String = LCase(CType(Packet.GetAttribValue(BusLayer.Business.h323_call_origin, 0), String))
 
                 If call_type <> "h323-call-type=" & Settings.VoIP_Call_Type.ToLower Then
                     Trace.WriteLineIf(Settings.LogMode.TraceInfo, vbCrLf & Now & " --> VoIP: Stop Packet was ignored. " & CType(Packet.GetAttribValue(BusLayer.Business.h323_call_type, 0), String))
@@ -245,8 +245,8 @@ IP_CHECK:
             DAL.SetDisconnect(Info)
 
             If Settings.EnableVoIP Then
-                Dim call_type As String = CType(Packet.GetAttribValue(BusLayer.Business.h323_call_type, 0), String).ToLower
-                Dim call_origin As String = CType(Packet.GetAttribValue(BusLayer.Business.h323_call_origin, 0), String).ToLower
+                Dim call_type As String = LCase(CType(Packet.GetAttribValue(BusLayer.Business.h323_call_type, 0), String))
+                Dim call_origin As String = LCase(CType(Packet.GetAttribValue(BusLayer.Business.h323_call_origin, 0), String))
 
                 If call_type <> "h323-call-type=" & Settings.VoIP_Call_Type.ToLower Then
                     Trace.WriteLineIf(Settings.LogMode.TraceInfo, vbCrLf & Now & " --> VoIP: Stop Packet was ignored. " & CType(Packet.GetAttribValue(BusLayer.Business.h323_call_type, 0), String))
@@ -472,9 +472,9 @@ IP_CHECK:
         End With
     End Function
 
-    Private Function AllowedSeconds(ByRef Balance As Decimal, ByRef CurrentTime As TimeSpan, ByVal StartTime As TimeSpan _
+    Private Function AllowedSeconds(ByVal Balance As Decimal, ByVal CurrentTime As TimeSpan, ByVal StartTime As TimeSpan _
                                         , ByVal EndTime As TimeSpan, ByVal Fee1 As Decimal _
-                                        , ByVal Fee2 As Decimal) As Long
+                                        , ByVal Fee2 As Decimal, Optional ByVal FreeSeconds As Long = 0) As Long
         Dim FeeNow As Decimal
         Dim AllowedTime, tt As TimeSpan
 
@@ -507,6 +507,13 @@ IP_CHECK:
                 RemainingSeconds += AllowedSeconds(Balance, CurrentTime, StartTime, EndTime, Fee1, Fee2)
                 Return RemainingSeconds
             End If
+        ElseIf FeeNow = 0 Then
+            ' A free period counts whole, then what the balance buys after it; a whole day free is no limit.
+            RemainingSeconds = AllowedTime.Subtract(CurrentTime).TotalSeconds + 1
+            If FreeSeconds + RemainingSeconds >= 86400 Then Return UInteger.MaxValue
+            CurrentTime = AllowedTime.Add(TimeSpan.FromSeconds(1))
+            If CurrentTime.Days > 0 Then CurrentTime = CurrentTime.Subtract(TimeSpan.FromDays(CurrentTime.Days))
+            Return Math.Min(UInteger.MaxValue, RemainingSeconds + AllowedSeconds(Balance, CurrentTime, StartTime, EndTime, Fee1, Fee2, FreeSeconds + RemainingSeconds))
         End If
     End Function
 
@@ -536,13 +543,15 @@ IP_CHECK:
             Dim AttrVal As String = CType(Packet.GetAttribValue(AttribName, 0), String)
 
             If Not IsNothing(AttrVal) Then
+                Dim Left As Object = AttrVal, Right As Object = Value
+                If IsNumeric(AttrVal) AndAlso IsNumeric(Value) Then Left = CDbl(AttrVal) : Right = CDbl(Value)
                 Select Case EvalType
                     Case EvaluationType.EqualTo : If AttrVal = Value Then Result = True Else Result = False
                     Case EvaluationType.NotEqualTo : If AttrVal <> Value Then Result = True Else Result = False
-                    Case EvaluationType.LessThan : If AttrVal < Value Then Result = True Else Result = False
-                    Case EvaluationType.LessThanOrEqual : If AttrVal <= Value Then Result = True Else Result = False
-                    Case EvaluationType.GreaterThan : If AttrVal > Value Then Result = True Else Result = False
-                    Case EvaluationType.GreaterThanOrEqual : If AttrVal >= Value Then Result = True Else Result = False
+                    Case EvaluationType.LessThan : If Left < Right Then Result = True Else Result = False
+                    Case EvaluationType.LessThanOrEqual : If Left <= Right Then Result = True Else Result = False
+                    Case EvaluationType.GreaterThan : If Left > Right Then Result = True Else Result = False
+                    Case EvaluationType.GreaterThanOrEqual : If Left >= Right Then Result = True Else Result = False
                     Case EvaluationType.Contains : If AttrVal.IndexOf(Value) <> -1 Then Result = True Else Result = False
                     Case EvaluationType.StartsWith : If AttrVal.StartsWith(Value) Then Result = True Else Result = False
                     Case EvaluationType.EndsWith : If AttrVal.EndsWith(Value) Then Result = True Else Result = False
@@ -568,14 +577,18 @@ IP_CHECK:
     End Sub
 
     Private Sub SendDisconnectMessage(ByVal User As ConnectedInfo, ByVal Client As ClientInfo)
-        If PacketID < 254 Then
-            PacketID += 1
-        Else
-            PacketID = 0
-        End If
+        Dim ID As Byte
+        SyncLock GetType(Business)
+            If PacketID < 254 Then
+                PacketID += 1
+            Else
+                PacketID = 0
+            End If
+            ID = CByte(PacketID)
+        End SyncLock
         Dim RequestAuth(15) As Byte
-        Dim DisconnectResponse As New RadiusPacket(PacketType.DisconnectRequest, CByte(PacketID), RequestAuth)
-        DisconnectResponse.Secret = System.Text.Encoding.UTF7.GetBytes(Client.Secret)
+        Dim DisconnectResponse As New RadiusPacket(PacketType.DisconnectRequest, ID, RequestAuth)
+        DisconnectResponse.Secret = System.Text.Encoding.UTF8.GetBytes(Client.Secret)
         DisconnectResponse.SetAttrib(4, User.NasIP, True) 'NAS-IP-Address
         DisconnectResponse.SetAttrib(1, User.LoginID, True) 'User-Name
         If User.IP <> "" Then
@@ -589,10 +602,11 @@ IP_CHECK:
 
         Try
             DisconnectResponse.SendPacket(socket, iep)
-            socket.Close()
         Catch e As Net.Sockets.SocketException
             Trace.WriteLineIf(Settings.LogMode.TraceError, "Error sending the Disconnect-Message: " & e.Message)
             Exit Sub
+        Finally
+            socket.Close()
         End Try
 
         'Set Disconnect Time, Total Usage, and get LoginValues

@@ -130,7 +130,7 @@ Public Class DataAccess
         Dim cnn As New SqlConnection(strConn)
         ' yyyyMMdd is read by SQL Server the same way under any language or DATEFORMAT setting.
         ' SetInterim, SetDisconnect, SetStop and WritePacketLog use the same format.
-        Dim Cmd As New SqlCommand("SetConnectedInfo @LoginID,@NasIP,@NasPort,@IP,@AcctSessionId,'" & Info.StartTime.ToString("yyyyMMdd HH:mm:ss.s") & "'", cnn)
+        Dim Cmd As New SqlCommand("SetConnectedInfo @LoginID,@NasIP,@NasPort,@IP,@AcctSessionId,'" & Info.StartTime.ToString("yyyyMMdd HH:mm:ss.fff") & "'", cnn)
         Cmd.Parameters.AddWithValue("@LoginID", If(Info.LoginID, ""))
         Cmd.Parameters.AddWithValue("@NasIP", If(Info.NasIP, ""))
         Cmd.Parameters.AddWithValue("@NasPort", If(Info.NasPort, ""))
@@ -161,7 +161,7 @@ Public Class DataAccess
         ' CInt(True) is -1 in Visual Basic, so negating it sends 1 when BySeconds is True and 0
         ' when False. TotalTime and the octet counts go in as quoted text.
         Dim Cmd As New SqlCommand("SetInterim @LoginID,@NasIP,@NasPort,@AcctSessionId,'" & _
-        Info.TotalTime & "','" & Info.OutOctets & "','" & Info.InOctets & "','" & Info.StartTime.ToString("yyyyMMdd HH:mm:ss.s") & "'," & CInt((CInt(Info.BySeconds) * -1)), cnn)
+        Info.TotalTime & "','" & Info.OutOctets & "','" & Info.InOctets & "','" & Info.StartTime.ToString("yyyyMMdd HH:mm:ss.fff") & "'," & CInt((CInt(Info.BySeconds) * -1)), cnn)
         Cmd.Parameters.AddWithValue("@LoginID", If(Info.LoginID, ""))
         Cmd.Parameters.AddWithValue("@NasIP", If(Info.NasIP, ""))
         Cmd.Parameters.AddWithValue("@NasPort", If(Info.NasPort, ""))
@@ -186,7 +186,7 @@ Public Class DataAccess
     Public Function SetDisconnect(ByVal Info As AccountingData) As Integer
 
         Dim cnn As New SqlConnection(strConn)
-        Dim Cmd As New SqlCommand("SetDisconnect @LoginID,@NasIP,@NasPort,@AcctSessionId,'" & Info.StartTime.ToString("yyyyMMdd HH:mm:ss.s") & "'," & Info.TotalTime, cnn)
+        Dim Cmd As New SqlCommand("SetDisconnect @LoginID,@NasIP,@NasPort,@AcctSessionId,'" & Info.StartTime.ToString("yyyyMMdd HH:mm:ss.fff") & "'," & Info.TotalTime, cnn)
         Cmd.Parameters.AddWithValue("@LoginID", If(Info.LoginID, ""))
         Cmd.Parameters.AddWithValue("@NasIP", If(Info.NasIP, ""))
         Cmd.Parameters.AddWithValue("@NasPort", If(Info.NasPort, ""))
@@ -216,7 +216,7 @@ Public Class DataAccess
         ' TerminationCause, TotalTime and the octet counts are inlined as bare numbers, so those
         ' members must stay numeric.
         Dim Cmd As New SqlCommand("SetStop @LoginID," & CInt(CInt(Info.VoIP) * -1) & ",@DialedNumber,@CallingStationID,@IP,@AcctSessionId," & Info.TerminationCause & "," & Info.TotalTime & "," & _
-                Info.OutOctets & "," & Info.InOctets & ",'" & Info.StartTime.ToString("yyyyMMdd HH:mm:ss.s") & "'," & CInt((CInt(Info.BySeconds) * -1)), cnn)
+                Info.OutOctets & "," & Info.InOctets & ",'" & Info.StartTime.ToString("yyyyMMdd HH:mm:ss.fff") & "'," & CInt((CInt(Info.BySeconds) * -1)), cnn)
         Cmd.Parameters.AddWithValue("@LoginID", If(Info.LoginID, ""))
         Cmd.Parameters.AddWithValue("@DialedNumber", If(Info.DialedNumber, ""))
         Cmd.Parameters.AddWithValue("@CallingStationID", If(Info.CallingStationID, ""))
@@ -362,7 +362,7 @@ Public Class DataAccess
             ' the whole insert fail, and that failure is only logged.
             Str &= ",[" & Replace(key, "]", "]]") & "]"
         Next
-        Str &= ") VALUES ('" & Now.ToString("yyyyMMdd HH:mm:ss.s") & "','" & LogData.PacketTypeName & "','" & LogData.TargetIP & "'"
+        Str &= ") VALUES ('" & Now.ToString("yyyyMMdd HH:mm:ss.fff") & "','" & LogData.PacketTypeName & "','" & LogData.TargetIP & "'"
 
         ' The three loops walk Keys in the same order, so the nth column gets @Attrib(n-1).
         ' Attribs must not change between the loops or columns and values stop lining up.

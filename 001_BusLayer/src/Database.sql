@@ -160,7 +160,7 @@ CREATE TABLE ErrorLog (
 
 DELIMITER //
 
--- DataAccess sends times as 'yyyyMMdd HH:mm:ss.s'.
+-- DataAccess sends times as 'yyyyMMdd HH:mm:ss.fff'.
 CREATE FUNCTION ToTime(Value VARCHAR(30)) RETURNS DATETIME DETERMINISTIC
   RETURN STR_TO_DATE(LEFT(Value, 17), '%Y%m%d %H:%i:%s') //
 

@@ -444,7 +444,7 @@ Friend Class RadiusRequest
         If ClientInfo Is Nothing Then
             Return Nothing
         Else
-            Return System.Text.Encoding.UTF7.GetBytes(ClientInfo.Secret)
+            Return System.Text.Encoding.UTF8.GetBytes(ClientInfo.Secret)
         End If
     End Function
 End Class

@@ -252,7 +252,7 @@ Class Session
         If Top.Success Then Sql = "SELECT " & Top.Groups(2).Value & " LIMIT " & Top.Groups(1).Value
         Dim Proc As Match = Regex.Match(Sql, "^\s*(?:exec(?:ute)?\s+)?(\w+)\s*(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
         If Proc.Success AndAlso Not Keywords.Contains(Proc.Groups(1).Value.ToUpper) Then Return "CALL " & Proc.Groups(1).Value & "(" & Proc.Groups(2).Value & ")"
-        ' A 'yyyyMMdd HH:mm:ss.s' literal, whose ".s" repeats the seconds; procedures read it through ToTime.
+        ' A 'yyyyMMdd HH:mm:ss.fff' literal; procedures read it through ToTime.
         Sql = Regex.Replace(Sql, "'(\d{4})(\d\d)(\d\d) (\d\d:\d\d:\d\d)\.\d+'", "'$1-$2-$3 $4'")
         Return Sql
     End Function
