@@ -101,6 +101,31 @@ Public Class ControllerTests
         Assert.NotEqual("0", Shown("lblTotalRequests"))
     End Sub
 
+    ''' <summary>
+    ''' Another program holds the accounting port (exclusively, as Mono's sockets share it otherwise):
+    ''' the service neither dies nor spins, and binds after a pause once the port is free.
+    ''' </summary>
+    <Fact>
+    Public Sub AServiceWhosePortIsTakenWaitsForIt()
+        Dim Port As Integer = CInt(Sql("SELECT Acc_Port FROM Settings"))
+        Host.Answer("STOP")
+        Threading.Thread.Sleep(1000) ' the stopped listener lets its socket go
+        Using Holder As New Net.Sockets.Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Dgram, Net.Sockets.ProtocolType.Udp) With {.ExclusiveAddressUse = True}
+            Holder.Bind(New Net.IPEndPoint(Net.IPAddress.Loopback, Port))
+            Host.Answer("START")
+            Host.Domain.DoCallBack(AddressOf SetExpiry)
+            Dim Busy As TimeSpan = Process.GetCurrentProcess().TotalProcessorTime
+            Threading.Thread.Sleep(2000)
+            Assert.InRange((Process.GetCurrentProcess().TotalProcessorTime - Busy).TotalSeconds, 0, 1)
+        End Using
+        Dim Reply() As Byte = Nothing
+        For i As Integer = 1 To 3
+            Reply = ServiceTests.Ask(Port, PacketType.AccountingRequest, "User-Name", "ctl-x", "Acct-Status-Type", 7)
+            If Reply IsNot Nothing Then Exit For
+        Next
+        Assert.Equal(5, Reply(0))
+    End Sub
+
     <Fact>
     Public Sub NoServiceOrAnotherComputerIsShown()
         ' A message box is closed as soon as it opens.

@@ -144,6 +144,10 @@ Public Class ServiceTests
 
             Reply = Ask(18121, PacketType.AccessRequest, "User-Name", "svc-ann", "User-Password", "wrong")
             Assert.Equal(3, Reply(0))
+
+            ' A name is read as the UTF-8 it was sent in.
+            NewCustomer("svc+ann", "secret", "0")
+            Assert.Equal(2, Ask(18121, PacketType.AccessRequest, "User-Name", "svc+ann", "User-Password", "secret")(0))
         Finally
             Sql("UPDATE Settings SET Enable_VoIP = 0")
             Service.Run("OnCustomCommand", 130)
@@ -163,6 +167,12 @@ Public Class ServiceTests
             Assert.Equal(3, Reply(0))
             Assert.Equal({Expected(1)}, Values(Reply, 18))
         Next
+
+        ' One stray byte after the header holds no attribute: the request is still answered.
+        Using Nas As UdpClient = NasSocket()
+            Nas.Send(New Byte() {1, 9, 0, 21}.Concat(New Byte(16) {}).ToArray, 21, New IPEndPoint(IPAddress.Loopback, 18121))
+            Assert.Equal(3, Answer(Nas, New Byte(15) {})(0))
+        End Using
     End Sub
 
     <Fact>

@@ -69,12 +69,7 @@ Public Class DrariTorService
             Case 131 : Settings.Clients = Bus.LoadClients()
             Case 132 : ProxyInfo.Load()
             Case 133 : Dictionary.Load()
-            Case 134
-                ' The old listener is closed with its file, so a new one takes its place.
-                Trace.Listeners.Remove(LogFile)
-                LogFile.DeleteCurrentFile()
-                LogFile = New File_Trace_Listener("File")
-                Trace.Listeners.Add(LogFile)
+            Case 134 : LogFile.DeleteCurrentFile()
             Case 135 : Bus.NotifyByEmail(Nothing)
             Case 136 : Bus.ScheduledMaintenance(Nothing)
             Case 145

@@ -57,6 +57,7 @@ Public Class File_Trace_Listener
         If File.Exists(_CurrentFileName) Then
             File.Delete(_CurrentFileName)
         End If
+        _LogFile = GetOpenLogFile()
     End Sub
 
     Private Function GetOpenLogFile() As StreamWriter

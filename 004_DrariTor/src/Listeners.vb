@@ -59,7 +59,7 @@ Class Listeners
             Dim senderRemote As EndPoint = iep
 
             ' After any failure other than an interrupt, the error is logged, the socket is
-            ' replaced and binding is tried again.
+            ' replaced and binding is tried again after a pause.
             While Not Stopped
                 Try
                     listener.Bind(localEP)
@@ -85,11 +85,13 @@ Class Listeners
                         Dim Msg As String = GetAllErrorMessages(ex)
                         Msg &= vbCrLf & "LocalEndPoint = " & localEP.Address.ToString & ":" & localEP.Port.ToString
                         Settings.RadiusLog.WriteEntry(Msg, EventLogEntryType.Error)
-                        listener.Shutdown(SocketShutdown.Both)
+                        If listener.Connected Then listener.Shutdown(SocketShutdown.Both)
                         listener.Close()
                         listener = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
                     Finally
                         allDone1.Reset()
+                        ' Binding is tried again after a pause, which StopListening ends.
+                        If Not Stopped Then allDone1.WaitOne(5000)
                     End Try
                 End Try
             End While
@@ -202,11 +204,12 @@ Class Listeners
                         Dim Msg As String = GetAllErrorMessages(ex)
                         Msg &= vbCrLf & "LocalEndPoint = " & localEP.Address.ToString & ":" & localEP.Port.ToString
                         Settings.RadiusLog.WriteEntry(Msg, EventLogEntryType.Error)
-                        listener.Shutdown(SocketShutdown.Both)
+                        If listener.Connected Then listener.Shutdown(SocketShutdown.Both)
                         listener.Close()
                         listener = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
                     Finally
                         allDone2.Reset()
+                        If Not Stopped Then allDone2.WaitOne(5000)
                     End Try
                 End Try
             End While

@@ -6,7 +6,7 @@ Friend Class RadiusRequest
     Dim TotalBytes As Integer
     Dim Source As System.Net.EndPoint
     Dim s As Net.Sockets.Socket
-    Private Shared Forwarded As New Hashtable
+    Private Shared Forwarded As Hashtable = Hashtable.Synchronized(New Hashtable)
     Dim MD5 As New System.Security.Cryptography.MD5CryptoServiceProvider
     Private Shared LastForwarded As Integer
     Friend Shared ExpDate As DateTime
@@ -68,7 +68,7 @@ Friend Class RadiusRequest
                 Settings.Counters_Accounting.Increment()
         End Select
         Offset = 21
-        While Offset <= PacketLen
+        While Offset < PacketLen
             Try
                 Type = CInt(Packet(Offset - 1))
                 Size = CInt(Packet(Offset))
@@ -91,7 +91,7 @@ Friend Class RadiusRequest
 
                     Select Case VenID
                         Case 9, 6618, 16459
-                            tmp2 = System.Text.Encoding.UTF7.GetString(tmp)
+                            tmp2 = System.Text.Encoding.UTF8.GetString(tmp)
                             If tmp2.IndexOf("=") <> -1 Then
                                 Attrib = Dictionary.GetVSA(VenID, VenType, tmp2.Substring(0, tmp2.IndexOf("=")))
                             Else
@@ -109,7 +109,7 @@ Friend Class RadiusRequest
                 End If
                 If Not Attrib Is Nothing Then
                     Select Case Attrib.Type
-                        Case "string" : Value = System.Text.Encoding.UTF7.GetString(tmp)
+                        Case "string" : Value = System.Text.Encoding.UTF8.GetString(tmp)
                         Case "octets" : Value = tmp
                         Case "ipaddr" : Value = Byte2IP(tmp)
                         Case "integer" : Value = ByteUtils.Byte2uInt(tmp)
@@ -356,20 +356,24 @@ Friend Class RadiusRequest
             End If
             Exit Sub
         End If
-        If AuthType = "PAP" Then NewPacket.SetAttrib("User-Password", Security.EncryptPass(System.Text.Encoding.UTF7.GetBytes(Pass), NewPacket.Secret, NewPacket.PacketAuth), True)
+        If AuthType = "PAP" Then NewPacket.SetAttrib("User-Password", Security.EncryptPass(System.Text.Encoding.UTF8.GetBytes(Pass), NewPacket.Secret, NewPacket.PacketAuth), True)
 
-        LastForwarded += 1
-        If LastForwarded = Int32.MaxValue Then LastForwarded = 1
+        Dim Key As Integer
+        SyncLock Forwarded
+            LastForwarded += 1
+            If LastForwarded = Int32.MaxValue Then LastForwarded = 1
+            Key = LastForwarded
+        End SyncLock
 
-        Forwarded.Remove(LastForwarded)
+        Forwarded.Remove(Key)
 
         Dim FwdItem As New ForwardInfo(DirectCast(Source, System.Net.IPEndPoint).Address.GetAddressBytes, DirectCast(Source, System.Net.IPEndPoint).Port, NewPacket.PacketAuth)
 
-        Forwarded.Add(LastForwarded, FwdItem)
+        Forwarded.Add(Key, FwdItem)
 
         Dim tmpB1() As Byte = DirectCast(s.LocalEndPoint, System.Net.IPEndPoint).Address.GetAddressBytes
         ReDim Preserve tmpB1(3)
-        Dim tmpB2() As Byte = ByteUtils.MergeArrays(New Array() {tmpB1, ByteUtils.Int2Byte(LastForwarded)})
+        Dim tmpB2() As Byte = ByteUtils.MergeArrays(New Array() {tmpB1, ByteUtils.Int2Byte(Key)})
         NewPacket.SetAttrib("Proxy-State", tmpB2, False)
 
         Call CreatePacket(NewPacket, [Enum].Parse(GetType(PacketType), NewPacket.Code.ToString), DirectCast(Target, System.Net.IPEndPoint))
@@ -387,17 +391,21 @@ Friend Class RadiusRequest
             Exit Sub
         End If
 
-        LastForwarded += 1
-        If LastForwarded = Int32.MaxValue Then LastForwarded = 1
-        Forwarded.Remove(LastForwarded)
+        Dim Key As Integer
+        SyncLock Forwarded
+            LastForwarded += 1
+            If LastForwarded = Int32.MaxValue Then LastForwarded = 1
+            Key = LastForwarded
+        End SyncLock
+        Forwarded.Remove(Key)
 
         Dim FwdItem As New ForwardInfo(DirectCast(Source, System.Net.IPEndPoint).Address.GetAddressBytes, DirectCast(Source, System.Net.IPEndPoint).Port, NewPacket.PacketAuth)
 
-        Forwarded.Add(LastForwarded, FwdItem)
+        Forwarded.Add(Key, FwdItem)
 
         Dim tmpB1() As Byte = DirectCast(s.LocalEndPoint, System.Net.IPEndPoint).Address.GetAddressBytes
         ReDim Preserve tmpB1(3)
-        Dim tmpB2() As Byte = ByteUtils.MergeArrays(New Array() {tmpB1, ByteUtils.Int2Byte(LastForwarded)})
+        Dim tmpB2() As Byte = ByteUtils.MergeArrays(New Array() {tmpB1, ByteUtils.Int2Byte(Key)})
         NewPacket.SetAttrib("Proxy-State", tmpB2, False)
 
         'Request Authenticator
@@ -405,7 +413,7 @@ Friend Class RadiusRequest
 
         Call CreatePacket(NewPacket, [Enum].Parse(GetType(PacketType), NewPacket.Code.ToString), DirectCast(Target, System.Net.IPEndPoint))
 
-        DirectCast(Forwarded(LastForwarded), ForwardInfo).AuthS = NewPacket.PacketAuth
+        FwdItem.AuthS = NewPacket.PacketAuth
     End Sub
 
     Private Sub ForwardToNAS(ByVal NewPacket As RadiusPacket, ByVal ForwardedItem As ForwardInfo)
