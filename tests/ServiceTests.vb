@@ -284,6 +284,9 @@ Public Class ServiceTests
         ' 136: a connection silent for a day is closed, its usage recorded and its minute charged.
         NewCustomer("svc-stale", "secret", "0.6")
         Sql("INSERT INTO Connected (LoginID, NasIP, AcctSessionID, StartTime, LastUpdated, SessionTime) VALUES (@p0, '127.0.0.1', 'stale-1', NOW() - INTERVAL 1 DAY, NOW() - INTERVAL 1 DAY, 60)", "svc-stale")
+        ' An open connection of a NAS that sent no NAS-IP-Address is no client to disconnect from.
+        NewCustomer("svc-nonas", "secret", "0.6")
+        Sql("INSERT INTO Connected (LoginID, NasIP, AcctSessionID, StartTime, LastUpdated) VALUES (@p0, '', 'nonas-1', NOW(), NOW())", "svc-nonas")
         Service.Run("OnCustomCommand", 136)
         Assert.Equal(0L, CLng(Sql("SELECT COUNT(*) FROM Connected WHERE LoginID = @p0", "svc-stale")))
         Assert.Equal(1L, CLng(Sql("SELECT COUNT(*) FROM Usages WHERE LoginID = @p0", "svc-stale")))

@@ -192,7 +192,7 @@ IP_CHECK:
                     Dim Id As Integer = DAL.SetInterim(Info)
                     If Settings.DisconnectMessage Then
                         Dim client As ClientInfo = Settings.Clients.GetClient(Info.NasIP)
-                        If client.IncomingPort Then
+                        If client IsNot Nothing AndAlso client.IncomingPort Then
                             Dim Login As New LoginInfo
                             Login.LoginID = CType(Packet.GetAttribValue(Settings.UserNameAttribute, 0), String)
                             If Settings.EnableVoIP Then
@@ -408,7 +408,7 @@ IP_CHECK:
             Dim ColToDis As Collection = DAL.GetConnectedUsersToCheck
             For Each U As ConnectedInfo In ColToDis
                 Dim Client As ClientInfo = Settings.Clients.GetClient(U.NasIP)
-                If Client.IncomingPort Then
+                If Client IsNot Nothing AndAlso Client.IncomingPort Then
                     If U.ExpirationDate <= Now Then
                         SendDisconnectMessage(U, Client)
                     ElseIf U.BillingModel = BillingType.Usage Or U.MinuteFee < 0 Or U.MinuteFee2 < 0 Then
