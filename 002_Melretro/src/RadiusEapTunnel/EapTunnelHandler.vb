@@ -7,7 +7,7 @@ Imports Melretro.RADIUS.Common
 Namespace RadiusEapTunnel
     Class EapTunnelHandler
         Private eapId As Byte
-        Private Shared sessions As New Hashtable
+        Private Shared sessions As Hashtable = Hashtable.Synchronized(New Hashtable)
         Private Shared sessionCounter As Integer
         Private stateKey As Integer
         Private protocolVersion As Byte() = {3, 1}
@@ -268,11 +268,13 @@ Namespace RadiusEapTunnel
                                             Dim offset As Integer
                                             SendTlsData(serverMessages, offset, lengthFlag, packet)
 
-                                            sessionCounter += 1
-                                            If sessionCounter = Integer.MaxValue Then sessionCounter = 1
-                                            stateKey = sessionCounter
-                                            sessions.Remove(sessionCounter)
-                                            sessions.Add(sessionCounter, New TunnelSession(1, Common.ByteUtils.ArrayPart(payload, 5, payload.Length - 5), serverMessages, offset, suite))
+                                            SyncLock sessions
+                                                sessionCounter += 1
+                                                If sessionCounter = Integer.MaxValue Then sessionCounter = 1
+                                                stateKey = sessionCounter
+                                            End SyncLock
+                                            sessions.Remove(stateKey)
+                                            sessions.Add(stateKey, New TunnelSession(1, Common.ByteUtils.ArrayPart(payload, 5, payload.Length - 5), serverMessages, offset, suite))
                                             SetSessionState(packet)
                                             Return 2
                                         Case 11
