@@ -14,63 +14,62 @@ Namespace RadiusEapTunnel
         Private failurePacket As Byte() = {4, 0, 0, 4}
         Private cipherSuites(4) As CipherSuite
         Private Enum TunnelError As Byte
-            None = 0
-            ChecksumFailed = 10
-            Error20 = 20
-            ServerProofMismatch = 21
-            Error22 = 22
-            Error30 = 30
-            Error40 = 40
-            CertificateInvalid = 42
-            Error43 = 43
-            Error45 = 45
-            Error46 = 46
-            UnexpectedMessage = 47
-            Error47Alt = 47
-            Error48 = 48
-            Error49 = 49
-            Error50 = 50
-            Error51 = 51
-            Error60 = 60
-            Error70 = 70
-            Error71 = 71
+            CloseNotify = 0
+            UnexpectedMessage = 10
+            BadRecordMac = 20
+            DecryptionFailed = 21
+            RecordOverflow = 22
+            DecompressionFailure = 30
+            HandshakeFailure = 40
+            BadCertificate = 42
+            UnsupportedCertificate = 43
+            CertificateExpired = 45
+            CertificateUnknown = 46
+            IllegalParameter = 47
+            UnknownCa = 48
+            AccessDenied = 49
+            DecodeError = 50
+            DecryptError = 51
+            ExportRestriction = 60
+            ProtocolVersion = 70
+            InsufficientSecurity = 71
             InternalError = 80
-            Error90 = 90
-            Error100 = 100
+            UserCanceled = 90
+            NoRenegotiation = 100
         End Enum
-        Private Enum RecordKind As Byte
-            Unspecified = 0
-            Kind1 = 1
-            Kind2 = 2
-            Kind11 = 11
-            Kind12 = 12
-            Kind13 = 13
-            Kind14 = 14
-            Kind15 = 15
-            Kind16 = 16
-            Kind20 = 20
+        Private Enum HandshakeType As Byte
+            HelloRequest = 0
+            ClientHello = 1
+            ServerHello = 2
+            Certificate = 11
+            ServerKeyExchange = 12
+            CertificateRequest = 13
+            ServerHelloDone = 14
+            CertificateVerify = 15
+            ClientKeyExchange = 16
+            Finished = 20
         End Enum
         Private Enum TlsRecordType As Byte
-            HandshakeType20 = 20
-            HandshakeType21 = 21
-            HandshakeType22 = 22
-            HandshakeType23 = 23
+            ChangeCipherSpec = 20
+            Alert = 21
+            Handshake = 22
+            ApplicationData = 23
         End Enum
         Private Enum CipherSuiteCode As Integer
-            Suite4 = 4
-            Suite5 = 5
-            Suite9 = 9
-            Suite10 = 10
-            Suite19 = 19
+            RSA_WITH_RC4_128_MD5 = 4
+            RSA_WITH_RC4_128_SHA = 5
+            RSA_WITH_DES_CBC_SHA = 9
+            RSA_WITH_3DES_EDE_CBC_SHA = 10
+            DHE_DSS_WITH_3DES_EDE_CBC_SHA = 19
         End Enum
         Private Enum CipherAlgorithm As Byte
             None = 0
             Rc4 = 1
-            Variant2 = 2
+            Rc2 = 2
             Des = 3
             TripleDes = 4
-            Variant5 = 5
-            Variant6 = 6
+            Des40 = 5
+            Idea = 6
         End Enum
         Private Enum CipherKind As Byte
             Stream = 0
@@ -125,11 +124,11 @@ Namespace RadiusEapTunnel
             eapId = EAP_ID
             failurePacket(1) = eapId
 
-            cipherSuites(0) = New CipherSuite(CipherSuiteCode.Suite4, CipherAlgorithm.Rc4, CipherKind.Stream, MacAlgorithm.HmacMd5, 16)
-            cipherSuites(1) = New CipherSuite(CipherSuiteCode.Suite5, CipherAlgorithm.Rc4, CipherKind.Stream, MacAlgorithm.HmacSha, 16)
-            cipherSuites(2) = New CipherSuite(CipherSuiteCode.Suite9, CipherAlgorithm.Des, CipherKind.Block, MacAlgorithm.HmacSha, 8)
-            cipherSuites(3) = New CipherSuite(CipherSuiteCode.Suite10, CipherAlgorithm.TripleDes, CipherKind.Block, MacAlgorithm.HmacSha, 24)
-            cipherSuites(4) = New CipherSuite(CipherSuiteCode.Suite19, CipherAlgorithm.TripleDes, CipherKind.Block, MacAlgorithm.HmacSha, 24)
+            cipherSuites(0) = New CipherSuite(CipherSuiteCode.RSA_WITH_RC4_128_MD5, CipherAlgorithm.Rc4, CipherKind.Stream, MacAlgorithm.HmacMd5, 16)
+            cipherSuites(1) = New CipherSuite(CipherSuiteCode.RSA_WITH_RC4_128_SHA, CipherAlgorithm.Rc4, CipherKind.Stream, MacAlgorithm.HmacSha, 16)
+            cipherSuites(2) = New CipherSuite(CipherSuiteCode.RSA_WITH_DES_CBC_SHA, CipherAlgorithm.Des, CipherKind.Block, MacAlgorithm.HmacSha, 8)
+            cipherSuites(3) = New CipherSuite(CipherSuiteCode.RSA_WITH_3DES_EDE_CBC_SHA, CipherAlgorithm.TripleDes, CipherKind.Block, MacAlgorithm.HmacSha, 24)
+            cipherSuites(4) = New CipherSuite(CipherSuiteCode.DHE_DSS_WITH_3DES_EDE_CBC_SHA, CipherAlgorithm.TripleDes, CipherKind.Block, MacAlgorithm.HmacSha, 24)
         End Sub
 
         Public Function ProcessPacket(ByVal eapData() As Byte, ByVal packet As Common.RadiusPacket) As Integer
@@ -207,16 +206,16 @@ Namespace RadiusEapTunnel
                     Dim data() As Byte = Common.ByteUtils.ArrayPart(payload, Pos + 5, recordLength)
                     Dim msgOffset As Integer = 0
                     Select Case payload(Pos)
-                        Case 20 'Change Cipher
+                        Case TlsRecordType.ChangeCipherSpec
                             If recordLength < 1 Then Return RejectMessage(packet)
                             cipherState = data(0)
-                        Case 21 'Alert
+                        Case TlsRecordType.Alert
                             If recordLength < 2 Then Return RejectMessage(packet)
                             Dim alert As Byte = data(1)
                             Trace.WriteLineIf(Common.Settings.LogMode.TraceError, StringDecoding.StringDecoder.DecodeBase64("DQAKAFQATABTACAAQQBsAGUAcgB0ACAAUgBlAGMAZQBpAHYAZQBkADoAIAA=") & CType(alert, TunnelError).ToString)
                             packet.SetAttrib(StringDecoding.StringDecoder.DecodeBase64("RQBBAFAALQBNAGUAcwBzAGEAZwBlAA=="), failurePacket, True)
                             Return 0
-                        Case 22 'Handshake
+                        Case TlsRecordType.Handshake
                             If cipherState <> 0 Then
                                 'encrypted
                                 encryptedFinished = data
@@ -233,7 +232,7 @@ Namespace RadiusEapTunnel
                                     If msgLength < 0 OrElse msgOffset + 4 + msgLength > data.Length Then Return RejectMessage(packet)
                                     Dim msgData() As Byte = Common.ByteUtils.ArrayPart(data, msgOffset + 4, msgLength)
                                     Select Case data(msgOffset)
-                                        Case 1
+                                        Case HandshakeType.ClientHello
                                             If msgLength < 35 OrElse 36 + msgData(34) >= msgLength Then Return RejectMessage(packet)
                                             If msgData(34) <> 0 Then
                                                 sessionId = Common.ByteUtils.ArrayPart(msgData, 35, msgData(34))
@@ -277,9 +276,9 @@ Namespace RadiusEapTunnel
                                             sessions.Add(stateKey, New TunnelSession(1, Common.ByteUtils.ArrayPart(payload, 5, payload.Length - 5), serverMessages, offset, suite))
                                             SetSessionState(packet)
                                             Return 2
-                                        Case 11
+                                        Case HandshakeType.Certificate
                                             If msgLength = 3 Then
-                                                SendTlsAlert(TunnelError.UnexpectedMessage, packet, session)
+                                                SendTlsAlert(TunnelError.IllegalParameter, packet, session)
                                                 Return 2
                                             End If
                                             If msgLength < 6 Then Return RejectMessage(packet)
@@ -290,11 +289,11 @@ Namespace RadiusEapTunnel
                                             If certLength < 0 OrElse 6 + certLength > msgLength Then Return RejectMessage(packet)
                                             clientCert = Common.ByteUtils.ArrayPart(msgData, 6, certLength)
                                             handshakeMessages = Common.ByteUtils.ArrayPart(data, msgOffset, msgLength + 4)
-                                        Case 16
+                                        Case HandshakeType.ClientKeyExchange
                                             If msgLength < 2 Then Return RejectMessage(packet)
                                             encryptedPreMaster = Common.ByteUtils.ArrayPart(msgData, 2, msgLength - 2)
                                             handshakeMessages = Common.ByteUtils.MergeArrays({handshakeMessages, Common.ByteUtils.ArrayPart(data, msgOffset, msgLength + 4)})
-                                        Case 15
+                                        Case HandshakeType.CertificateVerify
                                             If msgLength < 2 Then Return RejectMessage(packet)
                                             certVerify = Common.ByteUtils.ArrayPart(msgData, 2, msgLength - 2)
                                     End Select
@@ -310,7 +309,7 @@ Namespace RadiusEapTunnel
             If session Is Nothing Then Return 0
             If clientCert Is Nothing Or encryptedPreMaster Is Nothing Or certVerify Is Nothing Or cipherState = 0 Or encryptedFinished Is Nothing Then
                 'Failed
-                SendTlsAlert(TunnelError.ChecksumFailed, packet, session)
+                SendTlsAlert(TunnelError.UnexpectedMessage, packet, session)
                 Return 2
             End If
             Trace.Write(StringDecoding.StringDecoder.DecodeBase64("QwBoAGUAYwBrACAAQwBsAGkAZQBuAHQAIABDAGUAcgB0AGkAZgBpAGMAYQB0AGUAIAB2AGEAbABpAGQAaQB0AHkAIAAuAC4ALgAgAA=="))
@@ -320,14 +319,14 @@ Namespace RadiusEapTunnel
             Dim userName As String = CType(packet.GetAttribValue(StringDecoding.StringDecoder.DecodeBase64("VQBzAGUAcgAtAE4AYQBtAGUA"), 0), String)
             If userName <> certName Then
                 'Failed
-                SendTlsAlert(TunnelError.UnexpectedMessage, packet, session)
+                SendTlsAlert(TunnelError.IllegalParameter, packet, session)
                 Return 2
             End If
 
             cert.IsValid.CheckFlag = CAPICOM.CAPICOM_CHECK_FLAG.CAPICOM_CHECK_TRUSTED_ROOT + CAPICOM.CAPICOM_CHECK_FLAG.CAPICOM_CHECK_TIME_VALIDITY + CAPICOM.CAPICOM_CHECK_FLAG.CAPICOM_CHECK_SIGNATURE_VALIDITY + CAPICOM.CAPICOM_CHECK_FLAG.CAPICOM_CHECK_ONLINE_REVOCATION_STATUS
             If Not cert.IsValid.Result Then
                 'Failed
-                SendTlsAlert(TunnelError.CertificateInvalid, packet, session)
+                SendTlsAlert(TunnelError.BadCertificate, packet, session)
                 Return 2
             End If
             cert = Nothing
@@ -354,17 +353,17 @@ Namespace RadiusEapTunnel
 
             Trace.WriteLine(StringDecoding.StringDecoder.DecodeBase64("IABEAG8AbgBlAA=="))
 
-            handshakeMessages = Common.ByteUtils.MergeArrays(session.ClientHello, Common.ByteUtils.ArrayPart(session.ServerHello, 9, CType(session.ServerHello.Length - 9, Integer)), handshakeMessages)
+            handshakeMessages = Common.ByteUtils.MergeArrays(session.ClientHello, Common.ByteUtils.ArrayPart(session.ServerHello, 9, session.ServerHello.Length - 9), handshakeMessages)
 
             Trace.Write(StringDecoding.StringDecoder.DecodeBase64("RABlAGMAcgB5AHAAdAAgAFAAcgBlAE0AYQBzAHQAZQByAFMAZQBjAHIAZQB0ACAALgAuAC4AIAA="))
             If Not certVerify Is Nothing Then
                 Dim proof() As Byte = RsaPublicTransform(certVerify, GetRsaParameters(x509.GetPublicKey))
                 If proof Is Nothing OrElse proof.Length < 36 Then
-                    SendTlsAlert(TunnelError.ServerProofMismatch, packet, session) : Return 2
+                    SendTlsAlert(TunnelError.DecryptionFailed, packet, session) : Return 2
                 End If
                 proof = ByteUtils.ArrayPart(proof, proof.Length - 36, 36)
                 If Common.ByteUtils.AreEqual(proof, Md5Sha1Hash(handshakeMessages)) = False Then
-                    SendTlsAlert(TunnelError.ServerProofMismatch, packet, session) : Return 2
+                    SendTlsAlert(TunnelError.DecryptionFailed, packet, session) : Return 2
                 End If
                 handshakeMessages = Common.ByteUtils.MergeArrays({handshakeMessages, Common.ByteUtils.CreateArray({&HF, 0, (certVerify.Length + 2) >> 8, certVerify.Length + 2, certVerify.Length >> 8, certVerify.Length}), certVerify})
             End If
@@ -389,7 +388,7 @@ Namespace RadiusEapTunnel
             Trace.Write(StringDecoding.StringDecoder.DecodeBase64("QwBoAGUAYwBrACAARgBpAG4AaQBzAGgAZQBkACAAbQBlAHMAcwBhAGcAZQAgAC4ALgAuACAA"))
             Dim decrypted() As Byte
             If encryptedFinished.Length < 16 + session.Cipher.MacLength OrElse (session.Cipher.Kind = CipherKind.Block AndAlso encryptedFinished.Length Mod 8 <> 0) Then
-                SendTlsAlert(TunnelError.Error20, packet, session)
+                SendTlsAlert(TunnelError.BadRecordMac, packet, session)
                 Return 2
             End If
             Select Case session.Cipher.CipherAlg
@@ -405,7 +404,7 @@ Namespace RadiusEapTunnel
             verifyMac = ComputeMac(session.Cipher.Mac, clientMacKey, ByteUtils.MergeArrays(header, finishedData))
 
             If Common.ByteUtils.AreEqual(ByteUtils.MergeArrays(finishedData, verifyMac), ByteUtils.ArrayPart(decrypted, 4, 12 + session.Cipher.MacLength)) = False Then
-                SendTlsAlert(TunnelError.Error20, packet, session)
+                SendTlsAlert(TunnelError.BadRecordMac, packet, session)
                 Return 2
             End If
             'OK

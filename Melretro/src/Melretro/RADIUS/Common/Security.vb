@@ -193,12 +193,12 @@ Public Class Security
                         ' EAP-TLS Start; the tunnel keeps its own state from here on.
                         If Settings.AllowEAP_TLS Then Return EapChallenge(Packet, Id, New Byte() {13, &H20}, Nothing)
                 End Select
-            Case 4 ' MD5-Challenge (RFC 3748 5.4): MD5(Identifier + password + challenge)
+            Case EAPTypes.MD5_Challenge ' RFC 3748 5.4: MD5(Identifier + password + challenge)
                 If Settings.AllowEAP_MD5 AndAlso Session IsNot Nothing AndAlso Eap.Length >= 22 AndAlso Eap(5) = 16 Then
                     Dim Expected() As Byte = MD5.Create().ComputeHash(ByteUtils.MergeArrays(New Byte() {Id}, Text.Encoding.UTF8.GetBytes(Password), Session.Challenge))
                     Return EapEnd(Packet, Id, ByteUtils.AreEqual(Expected, ByteUtils.ArrayPart(Eap, 6, 16)))
                 End If
-            Case 13 ' EAP-TLS
+            Case EAPTypes.EAP_TLS
                 If Settings.AllowEAP_TLS Then Return New RadiusEapTunnel.EapTunnelHandler(Id).ProcessPacket(ByteUtils.ArrayPart(Eap, 4, Eap.Length - 4), Packet)
             Case EAPTypes.MSCHAP_V2
                 If Settings.AllowEAP_MSCHAP_V2 AndAlso Session IsNot Nothing AndAlso Eap.Length >= 6 Then
