@@ -5,7 +5,7 @@ Friend Class RadiusRequest
     Dim Packet() As Byte
     Dim TotalBytes As Integer
     Dim Source As System.Net.EndPoint
-    Dim s As Net.Sockets.Socket
+    Dim WorkSocket As Net.Sockets.Socket
     Private Shared Forwarded As Hashtable = Hashtable.Synchronized(New Hashtable)
     Dim MD5 As New System.Security.Cryptography.MD5CryptoServiceProvider
     Private Shared LastForwarded As Integer
@@ -18,7 +18,7 @@ Friend Class RadiusRequest
         ReDim Preserve Packet(In_TotalBytes - 1)
         TotalBytes = In_TotalBytes
         Source = In_NAS
-        s = So.workSocket
+        WorkSocket = So.workSocket
 
         Settings.Counters_Total.Increment()
         Settings.Counters_PerSecond.Increment()
@@ -29,7 +29,6 @@ Friend Class RadiusRequest
     End Sub
 
     Public Sub ProcessPacket()
-        Dim Log As New Text.StringBuilder
         Dim PacketLen As Integer
         Dim Size As Integer
         Dim Type As Integer
@@ -37,7 +36,7 @@ Friend Class RadiusRequest
         Dim MsgAut_Offset As Integer
         Dim Attrib As Attribute
         Dim Value As Object
-        Dim tmp() As Byte
+        Dim AttribData() As Byte
         Dim AttList As ArrayList
         Dim RP As RadiusPacket
         Dim PT As PacketType
@@ -58,7 +57,7 @@ Friend Class RadiusRequest
             End If
             Exit Sub
         End If
-        PT = CType([Enum].Parse(GetType(PacketType), CStr(Packet(0))), PacketType)
+        PT = CType(Packet(0), PacketType)
         RP = New RadiusPacket(PT, Packet(1), ByteUtils.ArrayPart(Packet, 4, 16))
         RP.ClientIP = CType(Source, System.Net.IPEndPoint).Address.ToString
         Select Case PT
@@ -79,21 +78,21 @@ Friend Class RadiusRequest
                     End If
                     Exit Sub
                 End If
-                tmp = ByteUtils.ArrayPart(Packet, Offset + 1, Size - 2)
+                AttribData = ByteUtils.ArrayPart(Packet, Offset + 1, Size - 2)
                 If Type = 80 Then MsgAut_Offset = Offset + 1
                 If Type = 26 Then
-                    Dim VenID As Integer = ByteUtils.Byte2int(ByteUtils.ArrayPart(tmp, 0, 4))
-                    Dim VenType As Integer = tmp(4)
+                    Dim VenID As Integer = ByteUtils.Byte2int(ByteUtils.ArrayPart(AttribData, 0, 4))
+                    Dim VenType As Integer = AttribData(4)
                     Dim VenSize As Integer = Size - 8
-                    Dim tmp2 As String
+                    Dim VsaText As String
 
-                    tmp = ByteUtils.ArrayPart(tmp, 6, VenSize)
+                    AttribData = ByteUtils.ArrayPart(AttribData, 6, VenSize)
 
                     Select Case VenID
                         Case 9, 6618, 16459
-                            tmp2 = System.Text.Encoding.UTF8.GetString(tmp)
-                            If tmp2.IndexOf("=") <> -1 Then
-                                Attrib = Dictionary.GetVSA(VenID, VenType, tmp2.Substring(0, tmp2.IndexOf("=")))
+                            VsaText = System.Text.Encoding.UTF8.GetString(AttribData)
+                            If VsaText.IndexOf("=") <> -1 Then
+                                Attrib = Dictionary.GetVSA(VenID, VenType, VsaText.Substring(0, VsaText.IndexOf("=")))
                             Else
                                 Attrib = Dictionary.GetVSA(VenID, VenType)
                             End If
@@ -109,15 +108,15 @@ Friend Class RadiusRequest
                 End If
                 If Not Attrib Is Nothing Then
                     Select Case Attrib.Type
-                        Case "string" : Value = System.Text.Encoding.UTF8.GetString(tmp)
-                        Case "octets" : Value = tmp
-                        Case "ipaddr" : Value = Byte2IP(tmp)
-                        Case "integer" : Value = ByteUtils.Byte2uInt(tmp)
+                        Case "string" : Value = System.Text.Encoding.UTF8.GetString(AttribData)
+                        Case "octets" : Value = AttribData
+                        Case "ipaddr" : Value = Byte2IP(AttribData)
+                        Case "integer" : Value = ByteUtils.Byte2uInt(AttribData)
                     End Select
                     Attrib.Values.Add(Value)
                     RP.SetAttrib(Attrib, False)
                 Else
-                    Value = tmp
+                    Value = AttribData
                 End If
             Catch ex As Exception
                 Settings.RadiusLog.WriteEntry("Error while reading Attributes: " & Tools.GetAllErrorMessages(ex), EventLogEntryType.Error)
@@ -126,7 +125,7 @@ Friend Class RadiusRequest
             Offset += Size
         End While
 
-        If Settings.LogMode.TraceInfo Then RP.LogPacket(RadiusPacket.DirectionEnum.Recv, CType(Source, System.Net.IPEndPoint).ToString)
+        If Settings.LogMode.TraceInfo Then RP.LogPacket(RadiusPacket.DirectionEnum.Recv, Source.ToString)
 
         'Quitar espacios en blanco al UserName
         RP.SetAttrib(Settings.UserNameAttribute, Trim(RP.GetAttribValue(Settings.UserNameAttribute, 0)), True)
@@ -157,7 +156,7 @@ Friend Class RadiusRequest
                     ProxyState = RP.GetAttribValue("Proxy-State", -1)
 
                     If Not ProxyState Is Nothing Then
-                        Dim LocalIP() As Byte = CType(s.LocalEndPoint, System.Net.IPEndPoint).Address.GetAddressBytes
+                        Dim LocalIP() As Byte = CType(WorkSocket.LocalEndPoint, System.Net.IPEndPoint).Address.GetAddressBytes
                         FwdAuth = ByteUtils.Byte2int(ByteUtils.ArrayPart(ProxyState, 4, 4))
                         FwdItem = CType(Forwarded(FwdAuth), ForwardInfo)
                         If ByteUtils.AreEqual(LocalIP, ProxyState) OrElse FwdItem Is Nothing Then
@@ -207,7 +206,7 @@ Friend Class RadiusRequest
         End If
 
         'Proxy
-        Dim MatchIP As Boolean
+        Dim RuleMatches As Boolean
         Dim ForwardTo As Net.IPEndPoint
         If Settings.EnableProxy AndAlso (RP.Code = PacketType.AccessRequest Or RP.Code = PacketType.AccountingRequest) Then
             Dim Prx As ProxyInfo.Proxy
@@ -215,19 +214,19 @@ Friend Class RadiusRequest
                 AttList = RP.GetAttribValues(Prx.AttribName)
                 If Not AttList Is Nothing Then
                     Select Case Prx.ValuePos
-                        Case 0 : MatchIP = (InStr(CStr(AttList(0)).ToLower, Prx.AttribValue.ToLower) <> 0)
-                        Case 1 : MatchIP = (Left(CStr(AttList(0)).ToLower, Prx.AttribValue.Length) = Prx.AttribValue.ToLower)
-                        Case 2 : MatchIP = (Right(CStr(AttList(0)).ToLower, Prx.AttribValue.Length) = Prx.AttribValue.ToLower)
+                        Case 0 : RuleMatches = (InStr(CStr(AttList(0)).ToLower, Prx.AttribValue.ToLower) <> 0)
+                        Case 1 : RuleMatches = (Left(CStr(AttList(0)).ToLower, Prx.AttribValue.Length) = Prx.AttribValue.ToLower)
+                        Case 2 : RuleMatches = (Right(CStr(AttList(0)).ToLower, Prx.AttribValue.Length) = Prx.AttribValue.ToLower)
                     End Select
                 Else
                     If Prx.AttribName = "Client-IP-Address" And Prx.AttribValue = RP.ClientIP Then
-                        MatchIP = True
+                        RuleMatches = True
                     ElseIf Prx.AttribName = "*" And Prx.AttribValue = "*" Then
-                        MatchIP = True
+                        RuleMatches = True
                     End If
                 End If
 
-                If MatchIP Then
+                If RuleMatches Then
                     Select Case RP.Code
                         Case PacketType.AccessRequest
                             ForwardTo = New System.Net.IPEndPoint(System.Net.IPAddress.Parse(Prx.AuthServer), Prx.AuthPort)
@@ -371,12 +370,12 @@ Friend Class RadiusRequest
 
         Forwarded.Add(Key, FwdItem)
 
-        Dim tmpB1() As Byte = DirectCast(s.LocalEndPoint, System.Net.IPEndPoint).Address.GetAddressBytes
-        ReDim Preserve tmpB1(3)
-        Dim tmpB2() As Byte = ByteUtils.MergeArrays(New Array() {tmpB1, ByteUtils.Int2Byte(Key)})
-        NewPacket.SetAttrib("Proxy-State", tmpB2, False)
+        Dim LocalIP() As Byte = DirectCast(WorkSocket.LocalEndPoint, System.Net.IPEndPoint).Address.GetAddressBytes
+        ReDim Preserve LocalIP(3)
+        Dim ProxyState() As Byte = ByteUtils.MergeArrays(New Array() {LocalIP, ByteUtils.Int2Byte(Key)})
+        NewPacket.SetAttrib("Proxy-State", ProxyState, False)
 
-        Call CreatePacket(NewPacket, [Enum].Parse(GetType(PacketType), NewPacket.Code.ToString), DirectCast(Target, System.Net.IPEndPoint))
+        Call CreatePacket(NewPacket, NewPacket.Code, DirectCast(Target, System.Net.IPEndPoint))
     End Sub
 
     Private Sub ForwardAccounting(ByVal NewPacket As RadiusPacket, ByVal Target As System.Net.EndPoint)
@@ -403,15 +402,15 @@ Friend Class RadiusRequest
 
         Forwarded.Add(Key, FwdItem)
 
-        Dim tmpB1() As Byte = DirectCast(s.LocalEndPoint, System.Net.IPEndPoint).Address.GetAddressBytes
-        ReDim Preserve tmpB1(3)
-        Dim tmpB2() As Byte = ByteUtils.MergeArrays(New Array() {tmpB1, ByteUtils.Int2Byte(Key)})
-        NewPacket.SetAttrib("Proxy-State", tmpB2, False)
+        Dim LocalIP() As Byte = DirectCast(WorkSocket.LocalEndPoint, System.Net.IPEndPoint).Address.GetAddressBytes
+        ReDim Preserve LocalIP(3)
+        Dim ProxyState() As Byte = ByteUtils.MergeArrays(New Array() {LocalIP, ByteUtils.Int2Byte(Key)})
+        NewPacket.SetAttrib("Proxy-State", ProxyState, False)
 
         'Request Authenticator
         Array.Clear(NewPacket.PacketAuth, 0, 16)
 
-        Call CreatePacket(NewPacket, [Enum].Parse(GetType(PacketType), NewPacket.Code.ToString), DirectCast(Target, System.Net.IPEndPoint))
+        Call CreatePacket(NewPacket, NewPacket.Code, DirectCast(Target, System.Net.IPEndPoint))
 
         FwdItem.AuthS = NewPacket.PacketAuth
     End Sub
@@ -420,7 +419,7 @@ Friend Class RadiusRequest
         Dim OriginRAS As New System.Net.IPEndPoint(System.Net.IPAddress.Parse(Byte2IP(ForwardedItem.IP)), ForwardedItem.Port)
         Dim oBus As New Business
         oBus.OnForwardToNAS(NewPacket, OriginRAS.Address.ToString)
-        Dim tmp() As Byte = CType(NewPacket.RemoveLastAttrib("Proxy-State"), Byte())
+        NewPacket.RemoveLastAttrib("Proxy-State")
         NewPacket.PacketAuth = ForwardedItem.AuthN
         NewPacket.Secret = GetSecret(OriginRAS.Address.ToString)
         If NewPacket.Secret Is Nothing Then
@@ -430,15 +429,15 @@ Friend Class RadiusRequest
             End If
             Exit Sub
         End If
-        Call CreatePacket(NewPacket, [Enum].Parse(GetType(PacketType), NewPacket.Code.ToString), OriginRAS)
+        Call CreatePacket(NewPacket, NewPacket.Code, OriginRAS)
     End Sub
 
     Private Sub CreatePacket(ByVal Packet As RadiusPacket, ByVal PacketCode As PacketType, ByVal Target As Net.IPEndPoint)
         Packet.Code = CInt(PacketCode)
         Try
-            Packet.SendPacket(s, Target)
+            Packet.SendPacket(WorkSocket, Target)
         Catch ex As Net.Sockets.SocketException
-            Settings.RadiusLog.WriteEntry("Unable to send " & CType(PacketCode, [Enum]).ToString() & ". " & Tools.GetAllErrorMessages(ex), EventLogEntryType.Error)
+            Settings.RadiusLog.WriteEntry("Unable to send " & PacketCode.ToString() & ". " & Tools.GetAllErrorMessages(ex), EventLogEntryType.Error)
             Trace.WriteIf(Settings.LogMode.TraceVerbose, vbCrLf & "Error --> See Application event log" & vbCrLf)
         End Try
     End Sub
