@@ -26,7 +26,7 @@ Class Listeners
     End Class
 
     Public Class AuthListener
-        Public allDone1 As New ManualResetEvent(False)
+        Public allDone As New ManualResetEvent(False)
         Public Stopped As Boolean
 
         Sub StartListening()
@@ -67,7 +67,7 @@ Class Listeners
                     While Not Stopped
                         ' Reset before posting the receive, so the callback's Set for this
                         ' datagram is not lost. Only one receive is outstanding at a time.
-                        allDone1.Reset()
+                        allDone.Reset()
                         Dim state As StateObject = New StateObject
                         state.workSocket = listener
 
@@ -75,7 +75,7 @@ Class Listeners
                             New AsyncCallback(AddressOf ReceiveFrom_Callback), state)
 
                         ' Blocks until a datagram arrives or StopListening sets the event.
-                        allDone1.WaitOne()
+                        allDone.WaitOne()
                     End While
                 Catch te As ThreadInterruptedException
                     ' Interrupting the listening thread ends the loop without logging.
@@ -89,9 +89,9 @@ Class Listeners
                         listener.Close()
                         listener = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
                     Finally
-                        allDone1.Reset()
+                        allDone.Reset()
                         ' Binding is tried again after a pause, which StopListening ends.
-                        If Not Stopped Then allDone1.WaitOne(5000)
+                        If Not Stopped Then allDone.WaitOne(5000)
                     End Try
                 End Try
             End While
@@ -111,7 +111,7 @@ Class Listeners
         ''' </summary>
         Sub ReceiveFrom_Callback(ByVal ar As IAsyncResult)
             ' Signal the main thread to continue.
-            allDone1.Set()
+            allDone.Set()
 
             ' Get the socket that handles the client request.
             Dim state As StateObject = CType(ar.AsyncState, StateObject)
@@ -130,10 +130,7 @@ Class Listeners
                 ' StopListening closed the socket under this receive.
                 Exit Sub
             Catch ex As SocketException
-                Try
-                    Settings.RadiusLog.WriteEntry(GetAllErrorMessages(ex), EventLogEntryType.Error)
-                Finally
-                End Try
+                Settings.RadiusLog.WriteEntry(GetAllErrorMessages(ex), EventLogEntryType.Error)
                 ' A failed receive drops that datagram after logging. The loop has already been
                 ' signalled and keeps listening.
                 Exit Sub
@@ -153,7 +150,7 @@ Class Listeners
         ''' </summary>
         Sub StopListening()
             Stopped = True
-            allDone1.Set()
+            allDone.Set()
         End Sub
     End Class
 
@@ -161,7 +158,7 @@ Class Listeners
     ''' Same as AuthListener, but on Acc_Port with its own event, and it does not set Signal.
     ''' </summary>
     Public Class AccListener
-        Public allDone2 As New ManualResetEvent(False)
+        Public allDone As New ManualResetEvent(False)
         Public Stopped As Boolean
 
         Sub StartListening()
@@ -188,14 +185,14 @@ Class Listeners
                     listener.Bind(localEP)
 
                     While Not Stopped
-                        allDone2.Reset()
+                        allDone.Reset()
                         Dim state As StateObject = New StateObject
                         state.workSocket = listener
 
                         listener.BeginReceiveFrom(state.buffer, 0, StateObject.BUFFER_SIZE, SocketFlags.None, senderRemote, _
                             New AsyncCallback(AddressOf ReceiveFrom_Callback), state)
 
-                        allDone2.WaitOne()
+                        allDone.WaitOne()
                     End While
                 Catch te As ThreadInterruptedException
                     Exit While
@@ -208,8 +205,8 @@ Class Listeners
                         listener.Close()
                         listener = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
                     Finally
-                        allDone2.Reset()
-                        If Not Stopped Then allDone2.WaitOne(5000)
+                        allDone.Reset()
+                        If Not Stopped Then allDone.WaitOne(5000)
                     End Try
                 End Try
             End While
@@ -224,7 +221,7 @@ Class Listeners
 
         Sub ReceiveFrom_Callback(ByVal ar As IAsyncResult)
             ' Signal the main thread to continue.
-            allDone2.Set()
+            allDone.Set()
 
             ' Get the socket that handles the client request.
             Dim state As StateObject = CType(ar.AsyncState, StateObject)
@@ -242,10 +239,7 @@ Class Listeners
                 ' StopListening closed the socket under this receive.
                 Exit Sub
             Catch ex As SocketException
-                Try
-                    Settings.RadiusLog.WriteEntry(GetAllErrorMessages(ex), EventLogEntryType.Error)
-                Finally
-                End Try
+                Settings.RadiusLog.WriteEntry(GetAllErrorMessages(ex), EventLogEntryType.Error)
                 Exit Sub
             End Try
 
@@ -257,7 +251,7 @@ Class Listeners
         End Sub
         Sub StopListening()
             Stopped = True
-            allDone2.Set()
+            allDone.Set()
         End Sub
     End Class
 
