@@ -42,8 +42,7 @@ Public Class Business
             Dim oSecurity As New Security
             Dim AuthResult As Integer
 
-            AuthResult = oSecurity.CheckPassword(Packet, Login.LoginID, Login.Password, CType([Enum].Parse(GetType(EAPTypes), Login.EAPType.ToString), EAPTypes))
-            oSecurity = Nothing
+            AuthResult = oSecurity.CheckPassword(Packet, Login.LoginID, Login.Password, CType(Login.EAPType, EAPTypes))
 
             If AuthResult <> 1 Then
                 'Failed Authentication...
@@ -163,20 +162,20 @@ IP_CHECK:
                 Exit Sub
             End If
             If Settings.EnableVoIP Then
-                Dim call_type As String = LCase(CType(Packet.GetAttribValue(BusLayer.Business.h323_call_type, 0), String))
-                Dim call_origin As String = LCase(CType(Packet.GetAttribValue(BusLayer.Business.h323_call_origin, 0), String))
+                Dim call_type As String = LCase(CType(Packet.GetAttribValue(h323_call_type, 0), String))
+                Dim call_origin As String = LCase(CType(Packet.GetAttribValue(h323_call_origin, 0), String))
 
                 If call_type <> "h323-call-type=" & Settings.VoIP_Call_Type.ToLower Then
-                    Trace.WriteLineIf(Settings.LogMode.TraceInfo, vbCrLf & Now & " --> VoIP: Stop Packet was ignored. " & CType(Packet.GetAttribValue(BusLayer.Business.h323_call_type, 0), String))
+                    Trace.WriteLineIf(Settings.LogMode.TraceInfo, vbCrLf & Now & " --> VoIP: Stop Packet was ignored. " & CType(Packet.GetAttribValue(h323_call_type, 0), String))
                     Exit Sub
                 ElseIf call_origin <> "h323-call-origin=" & Settings.VoIP_Call_Origin.ToLower Then
-                    Trace.WriteLineIf(Settings.LogMode.TraceInfo, vbCrLf & Now & " --> VoIP: Stop Packet was ignored. " & CType(Packet.GetAttribValue(BusLayer.Business.h323_call_origin, 0), String))
+                    Trace.WriteLineIf(Settings.LogMode.TraceInfo, vbCrLf & Now & " --> VoIP: Stop Packet was ignored. " & CType(Packet.GetAttribValue(h323_call_origin, 0), String))
                     Exit Sub
                 End If
             End If
 
             Dim Info As AccountingData = CreateAccountingInfo(Packet)
-            Dim Id As Integer = DAL.SetConnectedInfo(Info)
+            DAL.SetConnectedInfo(Info)
         End If
     End Sub
 
@@ -189,7 +188,7 @@ IP_CHECK:
 
             Select Case Packet.GetAttribValue("Acct-Status-Type", 0)
                 Case 3 ' "Interim-Update"
-                    Dim Id As Integer = DAL.SetInterim(Info)
+                    DAL.SetInterim(Info)
                     If Settings.DisconnectMessage Then
                         Dim client As ClientInfo = Settings.Clients.GetClient(Info.NasIP)
                         If client IsNot Nothing AndAlso client.IncomingPort Then
@@ -245,14 +244,14 @@ IP_CHECK:
             DAL.SetDisconnect(Info)
 
             If Settings.EnableVoIP Then
-                Dim call_type As String = LCase(CType(Packet.GetAttribValue(BusLayer.Business.h323_call_type, 0), String))
-                Dim call_origin As String = LCase(CType(Packet.GetAttribValue(BusLayer.Business.h323_call_origin, 0), String))
+                Dim call_type As String = LCase(CType(Packet.GetAttribValue(h323_call_type, 0), String))
+                Dim call_origin As String = LCase(CType(Packet.GetAttribValue(h323_call_origin, 0), String))
 
                 If call_type <> "h323-call-type=" & Settings.VoIP_Call_Type.ToLower Then
-                    Trace.WriteLineIf(Settings.LogMode.TraceInfo, vbCrLf & Now & " --> VoIP: Stop Packet was ignored. " & CType(Packet.GetAttribValue(BusLayer.Business.h323_call_type, 0), String))
+                    Trace.WriteLineIf(Settings.LogMode.TraceInfo, vbCrLf & Now & " --> VoIP: Stop Packet was ignored. " & CType(Packet.GetAttribValue(h323_call_type, 0), String))
                     Exit Sub
                 ElseIf call_origin <> "h323-call-origin=" & Settings.VoIP_Call_Origin.ToLower Then
-                    Trace.WriteLineIf(Settings.LogMode.TraceInfo, vbCrLf & Now & " --> VoIP: Stop Packet was ignored. " & CType(Packet.GetAttribValue(BusLayer.Business.h323_call_origin, 0), String))
+                    Trace.WriteLineIf(Settings.LogMode.TraceInfo, vbCrLf & Now & " --> VoIP: Stop Packet was ignored. " & CType(Packet.GetAttribValue(h323_call_origin, 0), String))
                     Exit Sub
                 End If
                 Info.VoIP = Settings.EnableVoIP
@@ -358,7 +357,7 @@ IP_CHECK:
         If Settings.SMTP_Server <> "" Then System.Web.Mail.SmtpMail.SmtpServer = Settings.SMTP_Server
         Dim Emails As ArrayList
         Dim ToEmail As String
-        Dim EmaiListToInsert As New ArrayList
+        Dim SentEmails As New ArrayList
         If Settings.Notif_Credit_Lessthan >= 0 Then
             Emails = DAL.GetEmailsToNotify(1)
             Dim tMsg As System.Web.Mail.MailMessage = LoadMessage("Notify_Balance.xml")
@@ -366,7 +365,7 @@ IP_CHECK:
                 tMsg.To = ToEmail
                 System.Web.Mail.SmtpMail.Send(tMsg)
                 Trace.WriteLineIf(Settings.LogMode.TraceVerbose, "Email Sent to :" & ToEmail)
-                EmaiListToInsert.Add(ToEmail)
+                SentEmails.Add(ToEmail)
             Next
         End If
         If Settings.Notif_Days_Befor >= 0 Then
@@ -376,10 +375,10 @@ IP_CHECK:
                 tMsg.To = ToEmail
                 System.Web.Mail.SmtpMail.Send(tMsg)
                 Trace.WriteLineIf(Settings.LogMode.TraceVerbose, "Email Sent to :" & ToEmail)
-                EmaiListToInsert.Add(ToEmail)
+                SentEmails.Add(ToEmail)
             Next
         End If
-        DAL.MarkEmailsSent(EmaiListToInsert) 'Make all records Notified = True in "Notify_Log"
+        DAL.MarkEmailsSent(SentEmails) 'Make all records Notified = True in "Notify_Log"
     End Sub
 
     Public Sub ScheduledMaintenance(ByVal State As Object) Implements IBusiness.ScheduledMaintenance
@@ -587,21 +586,21 @@ IP_CHECK:
             ID = CByte(PacketID)
         End SyncLock
         Dim RequestAuth(15) As Byte
-        Dim DisconnectResponse As New RadiusPacket(PacketType.DisconnectRequest, ID, RequestAuth)
-        DisconnectResponse.Secret = System.Text.Encoding.UTF8.GetBytes(Client.Secret)
-        DisconnectResponse.SetAttrib(4, User.NasIP, True) 'NAS-IP-Address
-        DisconnectResponse.SetAttrib(1, User.LoginID, True) 'User-Name
+        Dim DisconnectRequest As New RadiusPacket(PacketType.DisconnectRequest, ID, RequestAuth)
+        DisconnectRequest.Secret = System.Text.Encoding.UTF8.GetBytes(Client.Secret)
+        DisconnectRequest.SetAttrib(4, User.NasIP, True) 'NAS-IP-Address
+        DisconnectRequest.SetAttrib(1, User.LoginID, True) 'User-Name
         If User.IP <> "" Then
-            DisconnectResponse.SetAttrib(8, User.IP, True) 'Framed-IP-Address
+            DisconnectRequest.SetAttrib(8, User.IP, True) 'Framed-IP-Address
         End If
         If User.AcctSessionId <> "" Then
-            DisconnectResponse.SetAttrib(44, User.AcctSessionId, True) 'Acct-Session-Id
+            DisconnectRequest.SetAttrib(44, User.AcctSessionId, True) 'Acct-Session-Id
         End If
         Dim iep As New System.Net.IPEndPoint(Net.IPAddress.Parse(User.NasIP), Client.IncomingPort)
         Dim socket As Net.Sockets.Socket = New Net.Sockets.Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Dgram, Net.Sockets.ProtocolType.Udp)
 
         Try
-            DisconnectResponse.SendPacket(socket, iep)
+            DisconnectRequest.SendPacket(socket, iep)
         Catch e As Net.Sockets.SocketException
             Trace.WriteLineIf(Settings.LogMode.TraceError, "Error sending the Disconnect-Message: " & e.Message)
             Exit Sub

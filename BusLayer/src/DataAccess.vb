@@ -161,7 +161,7 @@ Public Class DataAccess
         ' CInt(True) is -1 in Visual Basic, so negating it sends 1 when BySeconds is True and 0
         ' when False. TotalTime and the octet counts go in as quoted text.
         Dim Cmd As New SqlCommand("SetInterim @LoginID,@NasIP,@NasPort,@AcctSessionId,'" & _
-        Info.TotalTime & "','" & Info.OutOctets & "','" & Info.InOctets & "','" & Info.StartTime.ToString("yyyyMMdd HH:mm:ss.fff") & "'," & CInt((CInt(Info.BySeconds) * -1)), cnn)
+        Info.TotalTime & "','" & Info.OutOctets & "','" & Info.InOctets & "','" & Info.StartTime.ToString("yyyyMMdd HH:mm:ss.fff") & "'," & CInt(Info.BySeconds) * -1, cnn)
         Cmd.Parameters.AddWithValue("@LoginID", If(Info.LoginID, ""))
         Cmd.Parameters.AddWithValue("@NasIP", If(Info.NasIP, ""))
         Cmd.Parameters.AddWithValue("@NasPort", If(Info.NasPort, ""))
@@ -215,8 +215,8 @@ Public Class DataAccess
         ' The VoIP flag and BySeconds are turned into 1 or 0 by the same negated CInt.
         ' TerminationCause, TotalTime and the octet counts are inlined as bare numbers, so those
         ' members must stay numeric.
-        Dim Cmd As New SqlCommand("SetStop @LoginID," & CInt(CInt(Info.VoIP) * -1) & ",@DialedNumber,@CallingStationID,@IP,@AcctSessionId," & Info.TerminationCause & "," & Info.TotalTime & "," & _
-                Info.OutOctets & "," & Info.InOctets & ",'" & Info.StartTime.ToString("yyyyMMdd HH:mm:ss.fff") & "'," & CInt((CInt(Info.BySeconds) * -1)), cnn)
+        Dim Cmd As New SqlCommand("SetStop @LoginID," & CInt(Info.VoIP) * -1 & ",@DialedNumber,@CallingStationID,@IP,@AcctSessionId," & Info.TerminationCause & "," & Info.TotalTime & "," & _
+                Info.OutOctets & "," & Info.InOctets & ",'" & Info.StartTime.ToString("yyyyMMdd HH:mm:ss.fff") & "'," & CInt(Info.BySeconds) * -1, cnn)
         Cmd.Parameters.AddWithValue("@LoginID", If(Info.LoginID, ""))
         Cmd.Parameters.AddWithValue("@DialedNumber", If(Info.DialedNumber, ""))
         Cmd.Parameters.AddWithValue("@CallingStationID", If(Info.CallingStationID, ""))
@@ -293,14 +293,12 @@ Public Class DataAccess
         Try
             If cnn.State <> ConnectionState.Open Then cnn.Open()
             reader = cmd.ExecuteReader()
-            Dim Attrib As CustomAttrib
             Do While reader.Read
                 Count += 1
                 ' CStr throws on a NULL column, and Enum.Parse throws on text that is not an
                 ' EvaluationType name or number. Either one ends the loop, and the dictionary
                 ' keeps only the rows read before it.
-                Dim NewAttrib As New CustomAttrib(CStr(reader("AttribName")), CStr(reader("AttribValue")), CStr(reader("EvaluateAttribName")), CInt([Enum].Parse(GetType(EvaluationType), CStr(reader("EvaluateType")))), CStr(reader("EvaluateValue")))
-                Attrib = NewAttrib
+                Dim Attrib As New CustomAttrib(CStr(reader("AttribName")), CStr(reader("AttribValue")), CStr(reader("EvaluateAttribName")), CInt([Enum].Parse(GetType(EvaluationType), CStr(reader("EvaluateType")))), CStr(reader("EvaluateValue")))
                 ' Keys run 1 to Count in OrderId order. HybridDictionary does not keep insertion
                 ' order once it grows past a small size, so read entries by key 1..Count to keep
                 ' that order.
@@ -328,13 +326,11 @@ Public Class DataAccess
         Try
             If cnn.State <> ConnectionState.Open Then cnn.Open()
             reader = cmd.ExecuteReader()
-            Dim Surcharge As Surcharge
             Do While reader.Read
                 Count += 1
                 ' Same rules as the custom attributes: keys 1..Count follow OrderId, and a NULL or
                 ' unknown EvaluateType ends the load with only the earlier rows kept.
-                Dim NewSurcharge As New Surcharge(CDec(reader("Surcharge")), CInt(reader("SurchargeType")), CStr(reader("EvaluateAttribName")), CInt([Enum].Parse(GetType(EvaluationType), CStr(reader("EvaluateType")))), CStr(reader("EvaluateValue")))
-                Surcharge = NewSurcharge
+                Dim Surcharge As New Surcharge(CDec(reader("Surcharge")), CInt(reader("SurchargeType")), CStr(reader("EvaluateAttribName")), CInt([Enum].Parse(GetType(EvaluationType), CStr(reader("EvaluateType")))), CStr(reader("EvaluateValue")))
                 LoadSurcharges.Add(Count, Surcharge)
             Loop
         Catch ex As Exception
