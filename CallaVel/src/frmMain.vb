@@ -30,7 +30,7 @@ Partial Public Class frmMain
 
     End Sub 'New
 
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' "." names the local computer for ServiceController.
         NewMachineName = "."
         ConnectToService()
