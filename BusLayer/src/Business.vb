@@ -17,9 +17,9 @@ Public Class Business
             If Settings.PacketLog And 1 Then LogPacket(Packet, "")
 
             Dim Login As New LoginInfo
-            Dim Balance As Decimal
+            Dim MinimumCharge As Decimal
             Dim PerCall As Decimal
-            Dim t1, t2 As TimeSpan
+            Dim TimeNow, PeriodStart As TimeSpan
 
             Login.LoginID = CType(Packet.GetAttribValue(Settings.UserNameAttribute, 0), String)
             If Settings.EnableVoIP Then
@@ -67,12 +67,12 @@ IP_CHECK:
                 Return False
             End If
 
-            t1 = Now.TimeOfDay
-            t2 = DateTime.Parse(Login.StartTime).TimeOfDay ' TimeOf_StartTime
-            Dim t3 As TimeSpan = DateTime.Parse(Login.EndTime).TimeOfDay ' TimeOfEndTime
+            TimeNow = Now.TimeOfDay
+            PeriodStart = DateTime.Parse(Login.StartTime).TimeOfDay
+            Dim PeriodEnd As TimeSpan = DateTime.Parse(Login.EndTime).TimeOfDay
 
             Dim Period As Byte = 2
-            If t2 <= t1 And t1 <= t3 Then
+            If PeriodStart <= TimeNow And TimeNow <= PeriodEnd Then
                 Period = 1
             End If
 
@@ -89,7 +89,7 @@ IP_CHECK:
                     End If
             End Select
 
-            'Check for Surcharges here (change fees) and Populate Balance var.
+            'Check for Surcharges here (change fees) and Populate MinimumCharge var.
             If Login.EnableSurcharges Then
                 CheckSurcharges(Packet, Login.ServiceID, Login.MinuteFee, Login.MinuteFee2, PerCall)
             End If
@@ -98,21 +98,21 @@ IP_CHECK:
                 Timing = 1
                 If Settings.BySeconds Then Timing = 60
                 Select Case Period
-                    Case 1 : Balance = (Login.MinuteFee / Timing * Login.MinTime) + Login.KByteFee + PerCall
-                    Case 2 : Balance = (Login.MinuteFee2 / Timing * Login.MinTime2) + Login.KByteFee + PerCall
+                    Case 1 : MinimumCharge = (Login.MinuteFee / Timing * Login.MinTime) + Login.KByteFee + PerCall
+                    Case 2 : MinimumCharge = (Login.MinuteFee2 / Timing * Login.MinTime2) + Login.KByteFee + PerCall
                 End Select
 
-                If Login.Balance < Balance AndAlso CType(Packet.GetAttribValue("Service-Type", 0), Integer) <> 8 Then
+                If Login.Balance < MinimumCharge AndAlso CType(Packet.GetAttribValue("Service-Type", 0), Integer) <> 8 Then
                     'Deny user
                     Packet.SetAttrib("Reply-Message", "Insufficient Credit", True)
                     Return False
                 End If
             End If
 
-            Dim Session_Timeout As Decimal = Login.Balance - PerCall
-            If Session_Timeout < 0 Then Session_Timeout = 0
+            Dim Credit As Decimal = Login.Balance - PerCall
+            If Credit < 0 Then Credit = 0
             If Login.BillingModel = BillingType.Usage Or Login.MinuteFee < 0 Or Login.MinuteFee2 < 0 Then
-                Packet.SetAttrib("Session-Timeout", AllowedSeconds(Session_Timeout, t1, t2, t3, Login.MinuteFee, Login.MinuteFee2), True)
+                Packet.SetAttrib("Session-Timeout", AllowedSeconds(Credit, TimeNow, PeriodStart, PeriodEnd, Login.MinuteFee, Login.MinuteFee2), True)
             End If
 
             If Settings.Acct_Interim_Interval >= 60 Then
@@ -122,9 +122,9 @@ IP_CHECK:
             If Settings.EnableVoIP And Login.BillingModel = BillingType.Usage Then
                 Dim CalledNumber As String = CType(Packet.GetAttribValue("Called-Station-Id", 0), String)
                 If CalledNumber = "" Then
-                    Packet.SetAttrib(Packet.H323VendorID, 101, "h323-credit-amount=" & Session_Timeout.ToString("####.00"), True)
+                    Packet.SetAttrib(Packet.H323VendorID, 101, "h323-credit-amount=" & Credit.ToString("####.00"), True)
                 ElseIf Login.MinuteFee > 0 Then
-                    Packet.SetAttrib(Packet.H323VendorID, 102, "h323-credit-time=" & (Session_Timeout / Login.MinuteFee * 60).ToString("####"), True)
+                    Packet.SetAttrib(Packet.H323VendorID, 102, "h323-credit-time=" & (Credit / Login.MinuteFee * 60).ToString("####"), True)
                 End If
             End If
 
